@@ -122,7 +122,7 @@ Public Class CAudio
 
         arHeader = oCfg._ReadHeaders
 
-        sHeader = oCfg._Read(CStr(&HE9BD20FB%), &H149E1A6D).ToUpper
+        sHeader = oCfg._Read(CStr(&HE9BD20FB%), CStr(&H149E1A6D)).ToUpper
 
         ' The uppercased header value picks the format: the three values listed mean a
         ' composition, and any other value a playlist.
@@ -144,12 +144,12 @@ Public Class CAudio
                     Continue For
                 End If
 
-                sExtension = oCfg._Read(ieCommas, &H124B5E3E).ToUpper
+                sExtension = oCfg._Read(ieCommas, CStr(&H124B5E3E)).ToUpper
                 Select Case sExtension
                     Case &H4778725
                         iRepeat = 0
                         iSize = 0
-                        sData = oCfg._Read(ieCommas, &H128E0359).ToLower
+                        sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
                         If sData = &H1C4578F9 Then
                             sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
 
@@ -157,15 +157,15 @@ Public Class CAudio
 
                             ' Bit value 2 in iFields skips the repeat field and bit value 1 skips
                             ' the size field, leaving them 0. A failed parse also gives 0.
-                            If Integer.TryParse(oCfg._Read(ieCommas, &HE9F3B8AC, CStr(&H98B76524)), iFields) = False Then
+                            If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                                 iFields = Nothing
                             End If
 
-                            If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &HB1C9394D, CStr(&H98B76524)), iRepeat) = False Then
+                            If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                                 iRepeat = Nothing
                             End If
 
-                            If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &H21CED21E, CStr(&H98B76524)), iSize) = False Then
+                            If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                 iSize = Nothing
                             End If
 
@@ -191,7 +191,7 @@ Public Class CAudio
                         bActive = True
                     Case &H8428F69
                         If bActive Then
-                            sData = oCfg._Read(ieCommas, &H128E0359).ToLower
+                            sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
                             If sData = &HE4C5F1C Then
                                 ' For this end type the entry keeps the longer of the start item
                                 ' and the running sum; for any other end type it becomes the
@@ -211,12 +211,12 @@ Public Class CAudio
                     Case &H317AFC32
                         iRepeat = 0
                         iSize = 0
-                        sData = oCfg._Read(ieCommas, &H128E0359).ToLower
+                        sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
                         Select Case sData
                             Case &HED47E822
                                 ' This element type takes its length from the size field alone,
                                 ' with no file and no repeat.
-                                If Integer.TryParse(oCfg._Read(ieCommas, &H21CED21E, CStr(&H98B76524)), iSize) = False Then
+                                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                     iSize = Nothing
                                 End If
                             Case &H5A3C91D2
@@ -236,15 +236,15 @@ Public Class CAudio
 
                                 iLength = _CalculateLength_Internal(sFileToCheck)
 
-                                If Integer.TryParse(oCfg._Read(ieCommas, &HE9F3B8AC, CStr(&H98B76524)), iFields) = False Then
+                                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                                     iFields = Nothing
                                 End If
 
-                                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &HB1C9394D, CStr(&H98B76524)), iRepeat) = False Then
+                                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                                     iRepeat = Nothing
                                 End If
 
-                                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &H21CED21E, CStr(&H98B76524)), iSize) = False Then
+                                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                     iSize = Nothing
                                 End If
 
@@ -293,15 +293,15 @@ Public Class CAudio
                 iSize = 0
                 sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
                 iLength = _CalculateLength_Internal(sFileToCheck)
-                If Integer.TryParse(oCfg._Read(ieCommas, &HE9F3B8AC, CStr(&H98B76524)), iFields) = False Then
+                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                     iFields = Nothing
                 End If
 
-                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &HB1C9394D, CStr(&H98B76524)), iRepeat) = False Then
+                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                     iRepeat = Nothing
                 End If
 
-                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, &H21CED21E, CStr(&H98B76524)), iSize) = False Then
+                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                     iSize = Nothing
                 End If
 
@@ -329,8 +329,8 @@ Public Class CAudio
     ''' The second field overrides the first when it is non-empty.
     ''' </summary>
     Private Function _GetSongToBeChecked(ByVal oCfg As CConfig, ByVal ieCommas As Integer) As String
-        Dim sSong As String = oCfg._Read(ieCommas, &H15728DCB)
-        Dim sSong2 As String = oCfg._Read(ieCommas, &HC7B96DA5, String.Empty)
+        Dim sSong As String = oCfg._Read(ieCommas, CStr(&H15728DCB))
+        Dim sSong2 As String = oCfg._Read(ieCommas, CStr(&HC7B96DA5), String.Empty)
 
         If String.IsNullOrEmpty(sSong2) Then
             Return sSong
@@ -384,7 +384,7 @@ Public Class CAudio
 
         arHeader = oCfg._ReadHeaders
 
-        sHeader = oCfg._Read(CStr(&HE9BD20FB%), &H149E1A6D).ToUpper
+        sHeader = oCfg._Read(CStr(&HE9BD20FB%), CStr(&H149E1A6D)).ToUpper
 
         If sHeader = &H2FCA5560 _
         OrElse sHeader = &H24165233 _
@@ -395,7 +395,7 @@ Public Class CAudio
                 End If
 
                 Dim bCheck As Boolean = False
-                sExtension = oCfg._Read(ieCommas, &H124B5E3E).ToUpper
+                sExtension = oCfg._Read(ieCommas, CStr(&H124B5E3E)).ToUpper
                 If String.Compare(sExtension, Mode, StringComparison.OrdinalIgnoreCase) = 0 Then
                     bCheck = True
                 Else
@@ -408,7 +408,7 @@ Public Class CAudio
                 End If
 
                 If bCheck = True Then
-                    sType = oCfg._Read(ieCommas, &H128E0359).ToLower
+                    sType = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
                     Select Case sType
                         Case &H1C4578F9
                             sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)

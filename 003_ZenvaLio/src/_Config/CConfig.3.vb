@@ -309,19 +309,6 @@ Namespace _Config
       Me.ResetSelection(ResetScope.All)
     End Sub
 
-    Public Enum EnumWhenWriteMode
-      WriteImmediately
-    End Enum
-
-    ''' <summary>
-    ''' Windows is 4, so CSVWithSchema is 5.
-    ''' </summary>
-    Public Enum EnumFileType As Byte
-      Xml = 0
-      Windows = 4
-      CSVWithSchema
-    End Enum
-
     Private Sub ResetSelection(ByVal scope As ResetScope)
       Dim resetHeader As Boolean, resetDetail As Boolean
 

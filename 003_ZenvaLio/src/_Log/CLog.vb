@@ -8,6 +8,9 @@ Imports ZenvaLio._Folder
 Imports ZenvaLio._Sync
 
 Namespace _Log
+Public Enum EnumElementType
+    None = 0
+End Enum
 ''' <summary>
 ''' Logging system:<br/>
 ''' <b>Generate log:</b><br/> 

@@ -166,7 +166,7 @@ Namespace _Log
                 Try
                     If stPrivate.oMsg Is Nothing OrElse stPrivate.oMsg.Count = 0 Then Exit Do
 
-                    If _Exist(stPrivate.WriteToPath) Then
+                    If _Folder.modFolder._Exist(stPrivate.WriteToPath) Then
                         '_reset to Default
                         bEnd = False
                         bAppendLast = False
@@ -370,7 +370,7 @@ Namespace _Log
                         dMaxDate = dNow.AddYears(-iCntDay)
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dMaxDate), _FilePrefix, _FileSuffix)
-                        _Delete(sGet.ToString)
+                        _File.modFile._Delete(sGet.ToString)
                         dMaxDate = Nothing
 
                         iCntDay -= 1 : If iCntDay < 1 Then Exit Do
@@ -389,7 +389,7 @@ Namespace _Log
                     For iCntDay = 1 To dNow.Month - 1
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}*{2}.txt", sFolder, iCntDay.ToString("00"), _FileSuffix)
-                        _Delete(sGet.ToString)
+                        _File.modFile._Delete(sGet.ToString)
                     Next
                     'Delete Day Break
                     sFolder = "" : sFolder = Nothing
@@ -397,7 +397,7 @@ Namespace _Log
                     For iCntDay = 1 To dNow.Day - 1
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}{2}.txt", sFolder, iCntDay.ToString("00"), _FileSuffix)
-                        _Delete(sGet.ToString)
+                        _File.modFile._Delete(sGet.ToString)
                     Next
                 Catch ex As Exception
                 End Try

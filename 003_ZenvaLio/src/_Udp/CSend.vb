@@ -6,6 +6,14 @@ Imports System.Net.Mail
 Imports ZenvaLio._Misc
 
 Namespace _Udp
+Public Structure S_Connection
+    Dim Address As String
+    Dim Port As Integer
+End Structure
+Public Enum EnumSendStatus
+    Start
+    [End]
+End Enum
 Public Class CSend
     Implements IDisposable
     Public Structure S_ReceiveData

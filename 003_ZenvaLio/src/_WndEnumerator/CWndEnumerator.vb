@@ -1,5 +1,11 @@
 Namespace _WndEnumerator
 
+	Public Class ApiWindow
+		Public ClassName As String
+		Public MainWindowTitle As String
+		Public hWnd As IntPtr
+	End Class
+
 	''' <summary>
 	''' Class to help in enumeration of window handles and find windows
 	''' </summary>
