@@ -172,7 +172,7 @@ Public Class CHwKey
           _State._reopenAttempts = 1
           _State._keyBudget = 0
           Try
-               _ObjHwKey = CType(Activator.CreateInstance(System.Type.GetTypeFromCLSID(New Guid("8977E05B-88C2-4A27-8F95-FDF8D60F2F9A"))), MSBTLC60.CInfo)
+               _ObjHwKey = New MSBTLC60.CInfo
                KeyName = _ObjHwKey.GetInfo(1)
                MaxI = _ObjHwKey.GetInfoMax()
                For I = 1 To MaxI
@@ -401,10 +401,9 @@ Public Class CHwKey
           OK = False
           If _KeySlots IsNot Nothing Then
                For J = 0 To _MaxKey - 1
-                    If J < _KeySlots.Count Then
                          OK = True
                          KeyData = _Data(J)
-                         Select Case _KeySlots(J)._keyType
+                         Select Case _Model(J)
                               Case EnumType.Rockey4ND
                                    Ele._hid = KeyData.HID
                                    Ele._keyId = String.Empty
@@ -415,7 +414,6 @@ Public Class CHwKey
 
                          End Select
                          Keys.Add(Ele)
-                    End If
                Next
 
                If OK Then
@@ -700,7 +698,6 @@ Public Class CHwKey
                                    _State._nextCheck = DateTime.UtcNow.AddDays(-1)
 
                                    DateReopen = DateTime.UtcNow
-                                   MaxKeyElapsed = _State._keyBudget
                                    _State._keyBudget = 0
                                    Data = DateTime.UtcNow
 
@@ -970,6 +967,7 @@ Public Class CHwKey
                _KeySlots = Nothing
                _KeySlots = Nothing
                _KeySlots = New KeySlot() {}
+               _State._keyBudget = 0
           Catch ex As Exception
           End Try
      End Sub
@@ -1020,17 +1018,19 @@ Public Class CHwKey
           End If
 
           Try
+               If sData.StartsWith(vbCrLf) Then sData = sData.Remove(0, 2)
                Do
-                    Data = _Extract(sData, vbTab, vbLf, vbNullChar)
+                    Data = sData.Split({vbTab & vbCrLf}, 2, StringSplitOptions.None)(0)
+                    sData = sData.Remove(0, Math.Min(sData.Length, Data.Length + 3))
 
                     If Not String.IsNullOrEmpty(Data) Then
                          If Not String.IsNullOrEmpty(Data.TrimEnd) Then
                               If Asc(Data.Substring(0, 1)) = 0 Then
                                    With stKeyData
-                                        .Filler = Data.Substring(1, 1)
-                                        K = 2000 + Asc(Data.Substring(2, 1))
-                                        J = Asc(Data.Substring(3, 1))
-                                        I = Asc(Data.Substring(4, 1))
+                                        .Filler = Data.Substring(1, 8)
+                                        K = 2000 + Asc(Data.Substring(9, 1))
+                                        J = Asc(Data.Substring(10, 1))
+                                        I = Asc(Data.Substring(11, 1))
                                         If K > 2000 AndAlso (J <> 0 AndAlso I <> 0) Then
                                              If K = 2020 AndAlso J = 1 AndAlso I = 1 Then
                                                   MyDateTime = DateTime.UtcNow.AddDays(-1)
@@ -1043,10 +1043,10 @@ Public Class CHwKey
 
                                         .dWrite = MyDateTime
                                         MyDateTime = Nothing
-                                        If Data.Length = 5 Then
+                                        If Data.Length <= 13 Then
                                              Data = String.Empty
                                         Else
-                                             Data = Data.Remove(0, 5)
+                                             Data = Data.Remove(0, 13)
                                         End If
 
                                         .Client = Data

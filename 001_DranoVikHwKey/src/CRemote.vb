@@ -337,7 +337,7 @@ Public Class CRemote
                         bCheckConnected = True
 
                     End If
-                    If Not udpSend._IsConnected Then
+                    If Not udpReceive._IsConnected Then
 
                         ' Port
                         If iPort >= 29100 AndAlso iPort < 29500 Then
@@ -348,7 +348,7 @@ Public Class CRemote
 
                         ' Connect
                         Try
-                            udpSend._Connect(iPort)
+                            udpReceive._Connect(iPort)
                         Catch ex As Exception
                         End Try
 
@@ -527,7 +527,7 @@ CheckFalse:
         & _DoubleQuoteEnclose("domain=" & Environment.MachineName)
 
         ' Send
-        If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpSend._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
+        If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpReceive._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
         udpSend._Send(sCommand)
 
     End Sub
@@ -543,7 +543,7 @@ CheckFalse:
         & _DoubleQuoteEnclose("domain=" & Environment.MachineName)
 
         ' Send
-        If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpSend._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
+        If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpReceive._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
         udpSend._Send(sCommand)
 
     End Sub
@@ -565,7 +565,7 @@ CheckFalse:
             sCommand &= " " & _DoubleQuoteEnclose("prod=" & Me.m_oValues.sProduct)
 
             ' Send
-            If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpSend._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
+            If udpSend._IsConnected Then sCommand = sCommand & " " & _DoubleQuoteEnclose("host=" & CStr(udpReceive._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
             udpSend._Send(sCommand)
 
         End If
@@ -617,7 +617,7 @@ CheckFalse:
                 If udpSend._IsConnected Then
 
                     ' Command
-                    sMessage = sMessage & " " & _DoubleQuoteEnclose("host=" & CStr(udpSend._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
+                    sMessage = sMessage & " " & _DoubleQuoteEnclose("host=" & CStr(udpReceive._Local.Port) & StringLookup.a(1159531495) & udpSend._Local.Address)
 
                 End If
 
@@ -912,7 +912,7 @@ CheckFalse:
         sValue = Nothing
 
     End Sub
-    Private Function m_CheckUpgrade(ByVal oKey As CCheckKey.S_Key) As Boolean
+    Friend Function m_CheckUpgrade(ByVal oKey As CCheckKey.S_Key) As Boolean
 
         ' Variables
         Dim sUpgrade As String = String.Empty

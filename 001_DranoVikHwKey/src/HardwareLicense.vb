@@ -1,5 +1,5 @@
 Imports ZenvaLio
-Imports ZenvaLio._Err
+Imports ZenvaLio._Error
 Imports ZenvaLio._Misc
 
 ''' <summary>
@@ -39,7 +39,7 @@ Public NotInheritable Class HardwareLicense
         End Try
     End Sub
 
-    Public ReadOnly Property _MaxKey() As Short
+    Public ReadOnly Property _MaxKey() As Short Implements IObj._MaxKey
         Get
             Dim i As Integer = 0
             For c As Integer = 0 To _state._slots.Count - 1
@@ -48,7 +48,7 @@ Public NotInheritable Class HardwareLicense
             Return CShort(i)
         End Get
     End Property
-    Public Property _Data(ByVal iKey As Short) As String
+    Public Property _Data(ByVal iKey As Short) As String Implements IObj._Data
         Set(ByVal value As String)
             ' Indexes outside the slot array are ignored on set and give an empty string on get.
             If iKey >= 0 AndAlso iKey < _state._slots.Count Then
@@ -59,7 +59,7 @@ Public NotInheritable Class HardwareLicense
             If iKey >= 0 AndAlso iKey < _state._slots.Count Then _Data = _state._slots(iKey)._data Else _Data = String.Empty
         End Get
     End Property
-    Public Property _ClientID(ByVal iKey As Short) As String
+    Public Property _ClientID(ByVal iKey As Short) As String Implements IObj._ClientID
         Set(ByVal value As String)
             If iKey >= 0 AndAlso iKey < _state._slots.Count Then
                 _state._slots(iKey)._clientId = value
@@ -69,7 +69,7 @@ Public NotInheritable Class HardwareLicense
             If iKey >= 0 AndAlso iKey < _state._slots.Count Then _ClientID = _state._slots(iKey)._clientId Else _ClientID = String.Empty
         End Get
     End Property
-    Public ReadOnly Property _HID(ByVal iKey As Short) As Long
+    Public ReadOnly Property _HID(ByVal iKey As Short) As Long Implements IObj._HID
         Get
             If iKey >= 0 AndAlso iKey < _state._slots.Count Then
                 _HID = _state._slots(iKey)._hardwareId

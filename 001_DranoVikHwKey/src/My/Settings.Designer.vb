@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        '''<summary>The key server that CRemote asks over UDP.</summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("127.0.0.1")>  _
+        Public ReadOnly Property RemoteAddress() As String
+            Get
+                Return CType(Me("RemoteAddress"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

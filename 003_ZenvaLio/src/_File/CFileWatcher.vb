@@ -30,6 +30,7 @@ Public Class CFileWatcher : Implements IDisposable
     Public Enum EnumMode
         FileSystem = 0
         Timer = 1
+        Normal = Timer
     End Enum
     ''' <summary>
     ''' The pending notice. In FileSystem mode the watcher callback writes it and the background

@@ -2,8 +2,8 @@ Namespace _Folder
 Public Module modFolder
 
     ''' <summary>
-    ''' Members of EnumFolder that have no Environment.SpecialFolder value use EF_MAX minus 1 to 7,
-    ''' that is -1001 to -1007. These are negative, so they cannot clash with SpecialFolder values,
+    ''' Members of EnumFolder that have no Environment.SpecialFolder value use EF_MAX minus 1 to 9,
+    ''' that is -1001 to -1009. These are negative, so they cannot clash with SpecialFolder values,
     ''' which are never negative.
     ''' </summary>
     Private Const EF_MAX As Integer = -1000
@@ -330,6 +330,8 @@ Public Module modFolder
         _Temporary = EF_MAX - 4
         _TemporaryWeldaRix = EF_MAX - 2
         _Windows = EF_MAX - 3
+        TVM_Shared = EF_MAX - 8
+        TVM = EF_MAX - 9
     End Enum
 
 #End Region
@@ -383,6 +385,10 @@ Public Module modFolder
                     sPath = _BackslashAdd(System.IO.Path.GetTempPath) & "WeldaRix"
                 Case EnumFolder._Windows
                     sPath = Environment.GetEnvironmentVariable("windir")
+                Case EnumFolder.TVM_Shared
+                    sPath = _Name(EnumFolder._ProgramFilesCommon) & "WeldaRixShared"
+                Case EnumFolder.TVM
+                    sPath = GetWelsaLioRootFolder()
                 Case Else
                     ' The value is cast to Environment.SpecialFolder. A value that SpecialFolder
                     ' does not define makes GetFolderPath throw, and the Catch below swallows it.
