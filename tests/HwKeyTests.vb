@@ -1,15 +1,6 @@
 Imports DranoVik._HwKey
 
 Public Class HwKeyTests
-    Private Shared Function WaitFor(ByVal Condition As Func(Of Boolean), ByVal TimeoutMs As Integer) As Boolean
-        Dim sw = Stopwatch.StartNew()
-        While sw.ElapsedMilliseconds < TimeoutMs
-            If Condition() Then Return True
-            Threading.Thread.Sleep(20)
-        End While
-        Return Condition()
-    End Function
-
     <Fact>
     Public Sub HwKeyStartedAndStoppedWithNoKeyReportsNone()
         Dim oKey As New CHwKey With {._TimerReopenRead = 200}

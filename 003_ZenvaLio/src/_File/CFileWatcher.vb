@@ -178,7 +178,7 @@ Public Class CFileWatcher : Implements IDisposable
     Private vFileType As New List(Of System.IO.WatcherChangeTypes)
     Private Class CFileData
         Public Filename As String
-        Public DateTime As String
+        Public DateTime As String = ""
         Public Size As Long
     End Class
 
@@ -350,8 +350,9 @@ Public Class CFileWatcher : Implements IDisposable
                     fsw = New FileSystemWatcher()
                 End If
                 ' The folder becomes Path and the file part becomes Filter, so wildcards in the
-                ' file name act as the filter.
-                fsw.Path = _GetFolder(stPrivate.Filename)
+                ' file name act as the filter. Path takes no trailing separator: Mono's watcher
+                ' reports nothing for a folder given with a trailing backslash.
+                fsw.Path = Path.GetDirectoryName(stPrivate.Filename)
                 fsw.Filter = _GetFileName(stPrivate.Filename, True)
                 fsw.IncludeSubdirectories = False
                 fsw.NotifyFilter = System.IO.NotifyFilters.FileName Or System.IO.NotifyFilters.Size Or System.IO.NotifyFilters.LastWrite Or IO.NotifyFilters.CreationTime
@@ -413,7 +414,7 @@ Public Class CFileWatcher : Implements IDisposable
                             If stPrivate.swCheck.IsRunning = False OrElse stPrivate.swCheck.ElapsedMilliseconds >= _CheckFolder Then
                                 Dim bFolderExist As Boolean
                                 If String.IsNullOrEmpty(stPrivate.Filename) = False Then
-                                    bFolderExist = _Exist(_GetFolder(stPrivate.Filename), 0)
+                                    bFolderExist = modFolder._Exist(_GetFolder(stPrivate.Filename), 0)
                                 Else
                                     bFolderExist = False
                                 End If

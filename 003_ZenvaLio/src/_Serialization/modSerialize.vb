@@ -33,7 +33,7 @@ Public Module modSerialize
                 oX.Serialize(oW, oObj)
             End If
 
-            v = oEncoding.GetString(oIo.GetBuffer(), 0, CInt(oIo.Length))
+            v = oEncoding.GetString(oIo.GetBuffer(), 0, CInt(oIo.Length)).TrimStart(ChrW(&HFEFF))
 
         Catch ex As Exception
         Finally
