@@ -51,10 +51,11 @@ Partial Public Class CConfig : Implements IDisposable
             'Guard
             Try
 
-                ' Empty strings, UNC paths and "X:\" paths are treated as files, and anything else
-                ' is treated as in-memory XML text. Strings shorter than 3 characters make
-                ' Substring throw, and the Catch then treats them as files.
-                If String.IsNullOrEmpty(value) OrElse value.StartsWith("\\") OrElse value.Substring(1, 2) = ":\" Then
+                ' Empty strings, UNC paths, "X:\" paths and paths rooted at this system's separator
+                ' are treated as files, and anything else is treated as in-memory XML text. Strings
+                ' shorter than 3 characters make Substring throw, and the Catch then treats them
+                ' as files.
+                If String.IsNullOrEmpty(value) OrElse value.StartsWith("\\") OrElse value.StartsWith(IO.Path.DirectorySeparatorChar) OrElse value.Substring(1, 2) = ":\" Then
                     oFile._IsFilename = True
                 Else
                     oFile._IsFilename = False
@@ -156,6 +157,8 @@ exit_sub:
     Public Sub _HeaderSelect(ByVal Value As Int64)
         ' Negative values are clamped to 0.
         stPrivate.HeaderSelect = Math.Max(0, Value)
+        ' A cached header position from before the selection no longer applies.
+        _InitFileData(EnumInitFileData.HeaderAndDetail)
     End Sub
 
 #End Region

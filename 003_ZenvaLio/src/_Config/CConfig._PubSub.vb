@@ -11,6 +11,7 @@ Partial Public Class CConfig : Implements IDisposable
     Public Sub _HeaderSelect(ByVal Value As String)
 
         stPrivate.HeaderSelect = 0
+        _InitFileData(EnumInitFileData.HeaderAndDetail)
 
         If String.IsNullOrEmpty(Value) Then Exit Sub
 

@@ -270,10 +270,10 @@ exit_sub:
                         xWrite.Indentation = 3
 
                         xWrite.WriteStartDocument()
-                        ' The root element is written only for more than one header or a file read
-                        ' with an owner. A single section without an owner becomes the document
-                        ' element itself.
-                        If vHeader.Count > 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWrite.WriteStartElement(stPrivate.oXmlData.OwnerRoot)
+                        ' The root element is written unless there is exactly one header and the file
+                        ' was read without an owner: that single section becomes the document
+                        ' element itself, and with no section the empty root keeps the document valid.
+                        If vHeader.Count <> 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWrite.WriteStartElement(stPrivate.oXmlData.OwnerRoot)
 
                         For iHeader = 0 To vHeader.Count - 1
 
@@ -290,7 +290,7 @@ exit_sub:
 
                         Next
 
-                        If vHeader.Count > 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWrite.WriteEndElement()
+                        If vHeader.Count <> 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWrite.WriteEndElement()
                         xWrite.WriteEndDocument()
 
                         xWrite.Flush()
@@ -306,7 +306,7 @@ exit_sub:
                         xWriter = Xml.XmlWriter.Create(oData)
 
                         xWriter.WriteStartDocument()
-                        If vHeader.Count > 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWriter.WriteStartElement(stPrivate.oXmlData.OwnerRoot)
+                        If vHeader.Count <> 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWriter.WriteStartElement(stPrivate.oXmlData.OwnerRoot)
 
                         For iHeader = 0 To vHeader.Count - 1
 
@@ -323,7 +323,7 @@ exit_sub:
 
                         Next
 
-                        If vHeader.Count > 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWriter.WriteEndElement()
+                        If vHeader.Count <> 1 OrElse stPrivate.oXmlData.ReadMode = EnumXMLReadMode.WithOwner Then xWriter.WriteEndElement()
                         xWriter.WriteEndDocument()
 
                         xWriter.Flush()
