@@ -365,6 +365,7 @@ Public Class CLog
         Dim sbPath As New System.Text.StringBuilder
         Dim iCnt As Integer
         Dim sSubFolder As String
+        Dim vFiles() As String = Nothing
 
 
         ' A _MaxDay of zero or less disables deletion.
@@ -378,7 +379,8 @@ Public Class CLog
 
                     sbPath.Clear()
                     sbPath.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dEarly), _FilePrefix, _FileSuffix)
-                    Call modFile._Delete(sbPath.ToString)
+                    modFile._List(sbPath.ToString, vFiles)
+                    For Each sFile As String In vFiles : Call modFile._Delete(sFile) : Next
                     dEarly = Nothing
                 Next
                 ' Files dated before the cutoff day are deleted; the cutoff day itself is kept.
@@ -397,7 +399,8 @@ Public Class CLog
                 For iCnt = 1 To dNow.Month - 1
                     sbPath.Clear()
                     sbPath.AppendFormat("{0}{1}*{2}.txt", sSubFolder, iCnt.ToString("00"), _FileSuffix)
-                    Call modFile._Delete(sbPath.ToString)
+                    modFile._List(sbPath.ToString, vFiles)
+                    For Each sFile As String In vFiles : Call modFile._Delete(sFile) : Next
                 Next
 
                 sSubFolder = Nothing

@@ -360,6 +360,7 @@ Namespace _Log
             Dim sGet As New System.Text.StringBuilder
             Dim iCntDay As Int32
             Dim sFolder As String
+            Dim vFiles() As String = Nothing
             If _MaxDay > 0 Then
                 Const _PrepareYears As Int32 = 2
 
@@ -370,7 +371,8 @@ Namespace _Log
                         dMaxDate = dNow.AddYears(-iCntDay)
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dMaxDate), _FilePrefix, _FileSuffix)
-                        _File.modFile._Delete(sGet.ToString)
+                        _File.modFile._List(sGet.ToString, vFiles)
+                        For Each sFile As String In vFiles : _File.modFile._Delete(sFile) : Next
                         dMaxDate = Nothing
 
                         iCntDay -= 1 : If iCntDay < 1 Then Exit Do
@@ -389,7 +391,8 @@ Namespace _Log
                     For iCntDay = 1 To dNow.Month - 1
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}*{2}.txt", sFolder, iCntDay.ToString("00"), _FileSuffix)
-                        _File.modFile._Delete(sGet.ToString)
+                        _File.modFile._List(sGet.ToString, vFiles)
+                        For Each sFile As String In vFiles : _File.modFile._Delete(sFile) : Next
                     Next
                     'Delete Day Break
                     sFolder = "" : sFolder = Nothing
