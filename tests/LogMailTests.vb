@@ -7,27 +7,29 @@ Public Class LogMailTests
         Dim sRoot = NewFolder()
         Dim oLog As New CLog With {._Path = sRoot & "one", ._MachineName = "PC1", ._SubPath = "sub", ._FilePrefix = "A_", ._FileSuffix = "_x", ._MaxDay = 5}
         Dim oLog2 As New CLog2 With {._Path = sRoot & "two", ._MachineName = "PC2", ._FilePrefix = "B_", ._MaxDay = 5}
-        Dim vOld As New List(Of String)
-        For Each sFile In {oLog._Filename(Date.Now.AddYears(-1)), oLog2._Filename(Date.Now.AddYears(-1)), oLog._Filename(), oLog2._Filename()}
-            Directory.CreateDirectory(Path.GetDirectoryName(sFile.Replace("\", "/")))
-            File.WriteAllText(sFile, "")
-        Next
-        Assert.EndsWith("one\" & Date.Now.Year & "\PC1\sub\A_" & Date.Now.ToString("yyyyMMdd") & "_x.txt", oLog._Filename())
+        Try
+            For Each sFile In {oLog._Filename(Date.Now.AddYears(-1)), oLog2._Filename(Date.Now.AddYears(-1)), oLog._Filename(), oLog2._Filename()}
+                Directory.CreateDirectory(Path.GetDirectoryName(sFile.Replace("\", "/")))
+                File.WriteAllText(sFile, "")
+            Next
+            Assert.EndsWith("one\" & Date.Now.Year & "\PC1\sub\A_" & Date.Now.ToString("yyyyMMdd") & "_x.txt", oLog._Filename())
 
-        Assert.True(oLog._Write("first", "ch1", CType(3, EnumElementType)))
-        Assert.True(oLog2._Write("second", "ch2", CType(4, EnumElementType)))
-        Assert.True(WaitFor(Function() File.ReadAllText(oLog._Filename()).Contains("first") AndAlso File.ReadAllText(oLog2._Filename()).Contains("second"), 5000))
-        Assert.Matches("^\d\d:\d\d:\d\d\.\d\d\d \(Channel:ch1\)\(Type:3\)first\r?$", File.ReadAllLines(oLog._Filename())(0))
-        Assert.Matches("^\d\d:\d\d:\d\d\.\d\d\d \(Channel:ch2\)\(Type:4\)second\r?$", File.ReadAllLines(oLog2._Filename())(0))
+            Assert.True(oLog._Write("first", "ch1", CType(3, EnumElementType)))
+            Assert.True(oLog2._Write("second", "ch2", CType(4, EnumElementType)))
+            Assert.True(WaitFor(Function() File.ReadAllText(oLog._Filename()).Contains("first") AndAlso File.ReadAllText(oLog2._Filename()).Contains("second"), 5000))
+            Assert.Matches("^\d\d:\d\d:\d\d\.\d\d\d \(Channel:ch1\)\(Type:3\)first\r?$", File.ReadAllLines(oLog._Filename())(0))
+            Assert.Matches("^\d\d:\d\d:\d\d\.\d\d\d \(Channel:ch2\)\(Type:4\)second\r?$", File.ReadAllLines(oLog2._Filename())(0))
 
-        ' CLog cleans up by itself; CLog2 when its worker runs (_Write or _Run) once the time is due.
-        Threading.Thread.Sleep(10000)
-        oLog2._Run()
-        Assert.True(WaitFor(Function() Not File.Exists(oLog._Filename(Date.Now.AddYears(-1))) AndAlso Not File.Exists(oLog2._Filename(Date.Now.AddYears(-1))), 5000))
-        Assert.True(File.Exists(oLog._Filename()))
-        Assert.True(File.Exists(oLog2._Filename()))
-        oLog.Dispose()
-        oLog2.Dispose()
+            ' CLog cleans up by itself; CLog2 when its worker runs (_Write or _Run) once the time is due.
+            Threading.Thread.Sleep(10000)
+            oLog2._Run()
+            Assert.True(WaitFor(Function() Not File.Exists(oLog._Filename(Date.Now.AddYears(-1))) AndAlso Not File.Exists(oLog2._Filename(Date.Now.AddYears(-1))), 5000))
+            Assert.True(File.Exists(oLog._Filename()))
+            Assert.True(File.Exists(oLog2._Filename()))
+        Finally
+            oLog.Dispose() ' ends the worker, which xunit waits for
+            oLog2.Dispose()
+        End Try
     End Sub
 
     Private Shared Function FreePort() As Integer

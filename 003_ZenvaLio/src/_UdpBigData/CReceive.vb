@@ -347,9 +347,9 @@ Public Class CReceive
 						bAdd = False
 					ElseIf Me._CheckSameID_RemoveAfter > 0 Then
 						iIndex = vReceiveID.FindIndex( _
-							Function(x As C_ReceiveID) x.ID = stHeader.ID)
+							Function(x As C_ReceiveID) x.ID = stHeader.ID & "/" & stHeader.iStep)
 						If iIndex < 0 Then
-							vReceiveID.Add(New C_ReceiveID(stHeader.ID))
+							vReceiveID.Add(New C_ReceiveID(stHeader.ID & "/" & stHeader.iStep))
 							bAdd = True
 						Else
 							bAdd = False
@@ -359,10 +359,6 @@ Public Class CReceive
 					End If
 					
 					If bAdd Then
-						If oReceiveList.Data.Value.StartsWith("ZIP/") Then
-							oReceiveList.Data.Value = oZip._Decompress(oReceiveList.Data.Value.Substring(4))
-						End If
-						
 						iIndex = vReceive.FindIndex( _
 							Function(x As C_Receive) String.Compare(x.ID, stHeader.ID, StringComparison.Ordinal) = 0)
 						If iIndex < 0 Then
@@ -385,6 +381,9 @@ Public Class CReceive
 								oReceiveList.Data.Value &= vReceive(iIndex).vValue(j).Data.Value
 							Next
 							vReceive.RemoveAt(iIndex)
+							If oReceiveList.Data.Value.StartsWith("ZIP/") Then
+								oReceiveList.Data.Value = oZip._Decompress(oReceiveList.Data.Value.Substring(4))
+							End If
 							
 							bResult = True
 						End If

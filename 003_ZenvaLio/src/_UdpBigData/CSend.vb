@@ -444,8 +444,7 @@ Public Class CSend
     Private Function _Send_Internal(ByVal iIndex As Integer, ByVal vByte As Byte(), ByVal ID As String, ByVal bZip As Boolean) As String
         Dim vNew As New List(Of Byte)
         If bZip Then
-            vNew.AddRange(Text.Encoding.Default.GetBytes("ZIP/"))
-            vNew.AddRange(oZip._Compress(vByte))
+            vNew.AddRange(Text.Encoding.Default.GetBytes("ZIP/" & Convert.ToBase64String(oZip._Compress(vByte))))
         Else
             vNew.AddRange(vByte)
         End If
@@ -521,6 +520,11 @@ Public Class CSend
                     vSending.Add(New C_Sending(vSend(iSend).ID, CInt(vSend(iSend).Length / 1000)))
                     iSending = vSending.Count - 1
                     _Execute_Send(iSending, iSend)
+                    ' Nothing acknowledges a send without a header: it is done once it is out.
+                    If Not vSend(iSend).bWithAcknowledge Then
+                        vSending(iSending)._Close() : vSending.RemoveAt(iSending) : vSend.RemoveAt(iSend)
+                        stPrivate.Status = Enum_Status.None
+                    End If
                 Catch ex As Exception
                 End Try
             Case Enum_Status.Sending
@@ -606,7 +610,7 @@ Public Class CSend
                 Dim vTot As New List(Of Byte)
                 If sHead.Length > 0 Then vTot.AddRange(Text.Encoding.Default.GetBytes(sHead))
                 Dim vByte(0) As Byte
-                ReDim vByte(iMax - iMin + 1)
+                ReDim vByte(iMax - iMin)
                 vSend(iSend).vByte.CopyTo(iMin, vByte, 0, iMax - iMin + 1)
                 vTot.AddRange(vByte)
                 oSend._Send(vTot.ToArray)
