@@ -422,7 +422,7 @@ Public Module modCrypt
                 For iActual = 0 To iDecimal.Count - 1
                     iDecimal(iActual) = 0
                 Next
-                iDecimal.Insert(0, 0)
+                iDecimal.Insert(0, 1)
                 sRange.Insert(0, 0)
             Else
                 For lAscii = iDecimal.Count - 1 To 0 Step -1
@@ -455,7 +455,7 @@ Public Module modCrypt
 
         Try
             bToCrypt = Encoding.ASCII.GetBytes(Value)
-            Key = Key.PadRight(8, "X"c)
+            Key = Key.PadRight(8, "X"c).Substring(0, 8)
             bKey = Encoding.ASCII.GetBytes(Key)
             sProvider.Key = bKey
             sProvider.Mode = Security.Cryptography.CipherMode.ECB
@@ -492,7 +492,7 @@ Public Module modCrypt
 
         Try
             bToCrypt = Convert.FromBase64String(Value)
-            Key = Key.PadRight(8, "X"c)
+            Key = Key.PadRight(8, "X"c).Substring(0, 8)
             bKey = Encoding.ASCII.GetBytes(Key)
             sProvider.Key = bKey
             sProvider.Mode = Security.Cryptography.CipherMode.ECB

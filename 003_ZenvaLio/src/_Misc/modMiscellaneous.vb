@@ -2509,6 +2509,9 @@ Namespace _Misc
                                             ' Reimposto a Buffer.Length - prefixSize
                                             stPrivate.ByteStartFromIndex -= vSize
                                         End If
+                                        ' After a wrap that left less than the terminator at the
+                                        ' start, the terminator begins before the end of the buffer.
+                                        If stPrivate.ByteStartFromIndex < 0 Then stPrivate.ByteStartFromIndex += vSize
 
                                         Exit While
                                     End If

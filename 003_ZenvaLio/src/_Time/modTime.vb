@@ -272,7 +272,7 @@ Public Module modTime
             If Integer.TryParse(_Str.Substring(4, 2), _mon) Then _ms += _mon
             _ms *= 1000
             If Integer.TryParse(_Str.Substring(6, 3), _mon) Then _ms += _mon
-            If bNeg Then _mon = -_mon
+            If bNeg Then _ms = -_ms
         End If
 
         _Execute_ToMillisecond = _ms
@@ -374,9 +374,9 @@ Public Module modTime
             Case EnumTimeObjectType.Millisecond : _D = _D.AddMilliseconds(CDbl(Value))
             Case EnumTimeObjectType.Long : _Long = CLng(Value)
             Case EnumTimeObjectType.Date
-                ' Without separators the HMSD layout prints exactly the packed HHMMSSmmm digits.
-                _Str = _TimeToString(CDate(Value), TimeFormat, True)
-                If Long.TryParse(_Str, _i64) Then _Long = _i64
+                ' The time of day is packed below, field by field, like a millisecond count.
+                _D = CDate(Value)
+                Type = EnumTimeObjectType.Millisecond
             Case EnumTimeObjectType.String
                 _Str = CStr(Value)
 
@@ -390,7 +390,7 @@ Public Module modTime
                         If Not Integer.TryParse((_Str & "0").Substring(9, 3), _ms) Then _ms = 0
                         _i64 += _ms
                     Case EnumTimeFormat.SD
-                        If Not Long.TryParse(_Str, _i64) Then _i64 = 0
+                        If Not Long.TryParse(_Str.Substring(0, 2), _i64) Then _i64 = 0
                         _i64 *= 1000
                         If Not Integer.TryParse((_Str & "0").Substring(3, 3), _ms) Then _ms = 0
                         _i64 += _ms
