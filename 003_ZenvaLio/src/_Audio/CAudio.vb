@@ -1089,9 +1089,9 @@ Public Class CAudio
 
                                             ' Each rejection below drops only the leading 0xFF and
                                             ' leaves bValid False, so later checks are skipped and
-                                            ' the search resumes at the next 0xFF. Version 2 and
-                                            ' sample index 3 are the reserved values of those
-                                            ' fields.
+                                            ' the search resumes at the next 0xFF. Version 1,
+                                            ' layer 3 and sample index 3 are the reserved values
+                                            ' of those fields.
                                             With m_Frame
                                                 .Version = (lstData(1) >> 3) And 3 'Bit 3 ? 4 = Version
                                                 ' Layer holds 3 minus the two layer bits;
@@ -1103,7 +1103,7 @@ Public Class CAudio
                                                 .Mode = (lstData(3) >> 6) And 3
 
                                                 'Version
-                                                If bValid AndAlso .Version = 2 Then
+                                                If bValid AndAlso .Version = 1 Then
                                                     'ungültig
                                                     bValid = Nothing
                                                     lFramePosition += 1
@@ -1113,7 +1113,7 @@ Public Class CAudio
                                                 'Layer
                                                 If bValid Then
                                                     Select Case .Layer
-                                                        Case 0
+                                                        Case 3
                                                             'ungültig
                                                             bValid = Nothing
                                                             lFramePosition += 1
@@ -1148,7 +1148,7 @@ Public Class CAudio
                                             iSegmentStreamSize = CInt(fsStream.Length - iHeaderFrameStreamSize)
                                             _Open_Header = True
 
-                                            lstData.RemoveRange(0, 3)
+                                            lstData.RemoveRange(0, 4)
                                             _ReadVbrHeader(fsStream, lstData)
                                             Exit Do
                                         Else
@@ -1459,6 +1459,7 @@ Public Class CAudio
                 If .QualityPresent Then
                     .Quality = BitConverter.ToInt32(arQuality, 0)
                 End If
+                .Toc = arToc
             End With
 
             arFlags = Nothing
@@ -1500,11 +1501,11 @@ Public Class CAudio
             Select Case m_Frame.Version
                 Case 3
                     _GetMpeg_Version = Enum_MpegVersion.Mpeg1
-                Case 1
+                Case 2
                     _GetMpeg_Version = Enum_MpegVersion.Mpeg2
                 Case 0
                     _GetMpeg_Version = Enum_MpegVersion.Mpeg25
-                Case 2
+                Case 1
             End Select
         End Function
 
@@ -1514,7 +1515,7 @@ Public Class CAudio
                     _GetMpeg_Layer = Enum_Layer.Layer3
                 Case 1
                     _GetMpeg_Layer = Enum_Layer.Layer2
-                Case 3
+                Case 0
                     _GetMpeg_Layer = Enum_Layer.Layer1
             End Select
         End Function
@@ -1581,9 +1582,9 @@ Public Class CAudio
             Select Case m_Frame.Sampleindex
                 Case 0
                     _GetSamplefrequency = 44100
-                Case 2
-                    _GetSamplefrequency = 48000
                 Case 1
+                    _GetSamplefrequency = 48000
+                Case 2
                     _GetSamplefrequency = 32000
             End Select
 
@@ -1636,14 +1637,14 @@ Public Class CAudio
         End Function
 
         Public Function _GetLength() As Integer
-            ' A bitrate of 0 makes the division infinite or NaN; CInt throws and the catch returns
-            ' 0. Any other failure while reading the header values also gives 0.
+            ' A bitrate or sample rate of 0 makes the division infinite or NaN; CInt throws and the
+            ' catch returns 0. Any other failure while reading the header values also gives 0.
             Try
                 Select Case m_VbrHeader
                     Case Enum_VbrHeader.Xing
-                        _GetLength = CInt(Math.Round(_GetXingHeader().Frames * _GetSamplesPerFrame() / _GetBitrate() * 1000, 0))
+                        _GetLength = CInt(Math.Round(_GetXingHeader().Frames * _GetSamplesPerFrame() / _GetSamplefrequency() * 1000, 0))
                     Case Enum_VbrHeader.Vbri
-                        _GetLength = CInt(Math.Round(_GetVbriHeader().Frames * _GetSamplesPerFrame() / _GetBitrate() * 1000, 0))
+                        _GetLength = CInt(Math.Round(_GetVbriHeader().Frames * _GetSamplesPerFrame() / _GetSamplefrequency() * 1000, 0))
                     Case Enum_VbrHeader.None
                         ' Bits over bits per second, in milliseconds: 4,800,000 bytes at 128,000
                         ' bit/s give 300,000.

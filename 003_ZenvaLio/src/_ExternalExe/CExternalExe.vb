@@ -90,6 +90,8 @@ Public Class CExternalExe : Implements IDisposable
                     ' through the Catch below.
                     If SleepMS > 0 Then Call System.Threading.Thread.Sleep(CInt(SleepMS))
                 End While
+                ' The lines still on their way are delivered before the read is stopped.
+                oProcess.WaitForExit()
             Catch ex As Exception
             End Try
 

@@ -260,8 +260,9 @@ Namespace _MediaImport
 				End If
 			Else
 				' The converter writes to a GUID-named temp file beside the target, keeping the
-				' target's extension, so a failed run leaves TargetFile untouched.
-				stPrivate.FileTemp = ZenvaLio._File.modFile._GetFolderFileName(TargetFile) & "_" & ZenvaLio._Misc.modMiscellaneous._Guid_Get & ZenvaLio._File.modFile._GetExtension(TargetFile)
+				' target's extension, so a failed run leaves TargetFile untouched. The full path is
+				' in the system's own form, since the converter is another program.
+				stPrivate.FileTemp = IO.Path.GetFullPath(ZenvaLio._File.modFile._GetFolderFileName(TargetFile) & "_" & ZenvaLio._Misc.modMiscellaneous._Guid_Get & ZenvaLio._File.modFile._GetExtension(TargetFile))
 
 				' Trasla il comando di conversione con inseriti i file da elaborare
 				_TranslateConversion(sCmdConversion, sArgument, SourceFile, stPrivate.FileTemp)
