@@ -116,6 +116,8 @@ Namespace _MediaImport
 							Call Threading.Thread.Sleep(SleepMS)
 						End If
 					Loop
+					' The lines still on their way are delivered before the read is stopped.
+					oProcess.WaitForExit()
 				Catch ex As Exception
 				End Try
 
