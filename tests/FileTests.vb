@@ -88,6 +88,7 @@ Public Class FileTests
         Assert.Equal(modFolder._BackslashAdd(Path.GetTempPath()), modFolder._Name(modFolder.EnumFolder._Temporary))
         Assert.Equal(modFolder._BackslashAdd(AppDomain.CurrentDomain.BaseDirectory), modFolder._Name(modFolder.EnumFolder._Application))
         Assert.Equal(modFolder._BackslashAdd(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)), modFolder._Name(modFolder.EnumFolder._ApplicationDataUser))
+        Assert.Equal(modFile._GetFolder(Windows.Forms.Application.ExecutablePath), modFolder._Name(modFolder.EnumFolder._FFMpeg))
     End Sub
 
     <Fact>
