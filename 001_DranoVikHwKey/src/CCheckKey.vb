@@ -1,5 +1,3 @@
-Imports ZenvaLio._Misc
-
 ''' <summary>
 ''' The licence check that client programs ask through ComWrapperH: it owns one CHwKey (local keys)
 ''' and one CRemote (keys served over UDP), keeps a list of wanted products for each index and
@@ -234,11 +232,13 @@ Public Class CCheckKey
         Return CStr(m_HwKey._Data(k).HID)
     End Function
 
+    ' CHwKey raises these while it holds its own lock, which the evaluation takes too: evaluating
+    ' on another thread keeps a caller inside _Product_List from waiting on it the other way round.
     Private Sub m_HwKey_evChanged(ByVal iKey As Short) Handles m_HwKey._evChanged
-        m_EvaluateAll()
+        Threading.ThreadPool.QueueUserWorkItem(Sub(o) m_EvaluateAll())
     End Sub
     Private Sub m_HwKey_evKeyAddedRemoved() Handles m_HwKey._evKeyAddedRemoved
-        m_EvaluateAll()
+        Threading.ThreadPool.QueueUserWorkItem(Sub(o) m_EvaluateAll())
     End Sub
     Private Sub m_Remote_evAdded(ByVal sender As Object, ByVal bValue As Boolean, ByVal Value As S_Key, ByVal ValueAux As String) Handles m_Remote._evAdded
         m_RemoteKey = If(bValue, Value, Nothing)
