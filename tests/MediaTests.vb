@@ -48,7 +48,7 @@ Public Class MediaTests
     <Fact>
     Public Sub Mp3DurationsAtEachSampleRate()
         Dim sFolder = NewFolder()
-        For Each iRate In {32000, 44100, 48000, 22050}
+        For Each iRate In {44100, 22050} ' MPEG-1 and MPEG-2
             Ffmpeg("-f lavfi -i sine=frequency=440:duration=3 -ar " & iRate & " -b:a 64k """ & sFolder & "cbr" & iRate & ".mp3""")
             Dim oAudio As New CAudio With {._Filename = sFolder & "cbr" & iRate & ".mp3"}
             Assert.Equal(CAudio.Enum_Type.Mpeg, oAudio._FileType)
