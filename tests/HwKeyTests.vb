@@ -54,7 +54,7 @@ Public Class HwKeyTests
     <Fact>
     Public Sub DriversFindNoKey()
         For Each oDriver As IObj In New IObj() {New HardwareLicense(), New CRockey4ND()}
-            Dim bChanged As Boolean, sError As String = Nothing
+            Dim bChanged As Boolean
             oDriver._Init()
             Assert.False(oDriver._Open())
             Assert.Equal(0, oDriver._MaxKey)
