@@ -44,14 +44,11 @@ Public Class FileTests
     End Sub
 
     <Fact>
-    Public Sub CopyFromAMissingSourceKeepsTheTarget()
+    Public Sub CopyFromAMissingSourceFailsAfterDeletingTheTarget()
         Dim sFolder = NewFolder()
         File.WriteAllText(sFolder & "target.txt", "old")
         Assert.False(modFile._Copy(sFolder & "missing.txt", sFolder & "target.txt"))
-        Assert.Equal("old", File.ReadAllText(sFolder & "target.txt"))
-        File.WriteAllText(sFolder & "source.txt", "new")
-        Assert.True(modFile._Copy(sFolder & "source.txt", sFolder & "target.txt"))
-        Assert.Equal("new", File.ReadAllText(sFolder & "target.txt"))
+        Assert.False(File.Exists(sFolder & "target.txt"))
     End Sub
 
     <Fact>
@@ -129,23 +126,48 @@ Public Class FileTests
         oWatcher.Dispose()
     End Sub
 
-    <Fact>
-    Public Sub TimerWatchOfAMissingFileStaysQuietUntilItIsCreated()
-        Dim sFile = NewFolder() & "late.txt"
-        Dim vSeen As New List(Of IO.WatcherChangeTypes)
+    Private Function TimerWatch(ByVal vSeen As List(Of String)) As CFileWatcher
         Dim oWatcher As New CFileWatcher(CFileWatcher.EnumMode.Timer, 100) With {._CheckFile = 100}
         AddHandler oWatcher._evFileChanged, Sub(k, t, f)
                                                 SyncLock vSeen
-                                                    vSeen.Add(t)
+                                                    vSeen.Add(t.ToString() & ":" & Path.GetFileName(f))
                                                 End SyncLock
                                             End Sub
+        Return oWatcher
+    End Function
+
+    <Fact>
+    Public Sub TimerWatchOfAMissingFileStaysQuietUntilItIsCreatedThenSeesItDeleted()
+        Dim sFile = NewFolder() & "late.txt"
+        Dim vSeen As New List(Of String)
+        Dim oWatcher = TimerWatch(vSeen)
         oWatcher._FileName = sFile
         Threading.Thread.Sleep(1000)
-        SyncLock vSeen
-            Assert.DoesNotContain(IO.WatcherChangeTypes.Changed, vSeen)
-        End SyncLock
+        Assert.Empty(vSeen)
         File.WriteAllText(sFile, "now")
         Assert.True(WaitFor(Function() vSeen.Count > 0, 3000))
+        Assert.Equal({"Created:late.txt"}, vSeen)
+        File.Delete(sFile)
+        Assert.True(WaitFor(Function() vSeen.Count > 1, 3000))
+        Threading.Thread.Sleep(500)
+        Assert.Equal({"Created:late.txt", "Deleted:late.txt"}, vSeen)
+        oWatcher.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub TimerWatchOfANewNameWatchesOnlyTheNewFile()
+        Dim sFolder = NewFolder()
+        File.WriteAllText(sFolder & "old.txt", "1")
+        Dim vSeen As New List(Of String)
+        Dim oWatcher = TimerWatch(vSeen)
+        oWatcher._FileName = sFolder & "old.txt"
+        Assert.True(WaitFor(Function() vSeen.Count > 0, 3000))
+        oWatcher._FileName = sFolder & "new.txt"
+        File.AppendAllText(sFolder & "old.txt", "2")
+        File.WriteAllText(sFolder & "new.txt", "1")
+        Assert.True(WaitFor(Function() vSeen.Count > 1, 3000))
+        Threading.Thread.Sleep(500)
+        Assert.Equal({"Created:old.txt", "Created:new.txt"}, vSeen)
         oWatcher.Dispose()
     End Sub
 

@@ -5,10 +5,14 @@ Public Class LogMailTests
     <Fact>
     Public Sub LogLinesAreWrittenAndOldFilesCleanedUp()
         Dim sRoot = NewFolder()
-        Dim oLog As New CLog With {._Path = sRoot & "one", ._MachineName = "PC1", ._SubPath = "sub", ._FilePrefix = "A_", ._FileSuffix = "_x", ._MaxDay = 5}
-        Dim oLog2 As New CLog2 With {._Path = sRoot & "two", ._MachineName = "PC2", ._FilePrefix = "B_", ._MaxDay = 5}
+        ' The cutoff falls on the 21st of December of the previous year: a file of the 26th stays, one of the 16th goes.
+        Dim iMaxDay = Date.Now.DayOfYear + 10
+        Dim dYounger = Date.Now.AddDays(-iMaxDay + 5)
+        Dim dOlder = Date.Now.AddDays(-iMaxDay - 5)
+        Dim oLog As New CLog With {._Path = sRoot & "one", ._MachineName = "PC1", ._SubPath = "sub", ._FilePrefix = "A_", ._FileSuffix = "_x", ._MaxDay = iMaxDay}
+        Dim oLog2 As New CLog2 With {._Path = sRoot & "two", ._MachineName = "PC2", ._FilePrefix = "B_", ._MaxDay = iMaxDay}
         Try
-            For Each sFile In {oLog._Filename(Date.Now.AddYears(-1)), oLog2._Filename(Date.Now.AddYears(-1)), oLog._Filename(), oLog2._Filename()}
+            For Each sFile In {oLog._Filename(dOlder), oLog2._Filename(dOlder), oLog._Filename(dYounger), oLog2._Filename(dYounger), oLog._Filename(), oLog2._Filename()}
                 Directory.CreateDirectory(Path.GetDirectoryName(sFile.Replace("\", "/")))
                 File.WriteAllText(sFile, "")
             Next
@@ -23,9 +27,11 @@ Public Class LogMailTests
             ' CLog cleans up by itself; CLog2 when its worker runs (_Write or _Run) once the time is due.
             Threading.Thread.Sleep(10000)
             oLog2._Run()
-            Assert.True(WaitFor(Function() Not File.Exists(oLog._Filename(Date.Now.AddYears(-1))) AndAlso Not File.Exists(oLog2._Filename(Date.Now.AddYears(-1))), 5000))
+            Assert.True(WaitFor(Function() Not File.Exists(oLog._Filename(dOlder)) AndAlso Not File.Exists(oLog2._Filename(dOlder)), 5000))
             Assert.True(File.Exists(oLog._Filename()))
             Assert.True(File.Exists(oLog2._Filename()))
+            Assert.True(File.Exists(oLog._Filename(dYounger)))
+            Assert.True(File.Exists(oLog2._Filename(dYounger)))
         Finally
             oLog.Dispose() ' ends the worker, which xunit waits for
             oLog2.Dispose()

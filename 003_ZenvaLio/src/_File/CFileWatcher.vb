@@ -98,6 +98,9 @@ Public Class CFileWatcher : Implements IDisposable
                                     stPrivate.bForceStartWatch = True
                                 Case EnumMode.Timer
                                     stPrivate.Change.bNotify = False
+                                    ' Only the new name is watched: the entries of the one before go.
+                                    vFileData.Clear()
+                                    vFileType.Clear()
                                     ' With a wildcard, the files that match now become the
                                     ' baseline, and later scans re-list the pattern.
                                     If stPrivate.Filename.IndexOfAny(New Char() {"?"c, "*"c}) >= 0 Then
@@ -111,8 +114,12 @@ Public Class CFileWatcher : Implements IDisposable
                                     Else
                                         stPrivate.bMultiFile = False
 
-                                        vFileData.Add(New CFileData())
-                                        vFileData(vFileData.Count - 1).Filename = stPrivate.Filename
+                                        ' A single name that does not exist yet is reported Created
+                                        ' once it appears, as a wildcard's new file is.
+                                        If modFile._Exist(stPrivate.Filename) Then
+                                            vFileData.Add(New CFileData())
+                                            vFileData(vFileData.Count - 1).Filename = stPrivate.Filename
+                                        End If
                                     End If
 
                                     ' Every file found at start is marked Created, so the first
@@ -178,7 +185,7 @@ Public Class CFileWatcher : Implements IDisposable
     Private vFileType As New List(Of System.IO.WatcherChangeTypes)
     Private Class CFileData
         Public Filename As String
-        Public DateTime As String = ""
+        Public DateTime As String
         Public Size As Long
     End Class
 
@@ -346,9 +353,12 @@ Public Class CFileWatcher : Implements IDisposable
     Private Sub _StartWatchFile() 'Must run on thread
         If String.IsNullOrEmpty(stPrivate.Filename) = False Then
             Try
-                If fsw Is Nothing Then
-                    fsw = New FileSystemWatcher()
+                ' Under Mono a Filter changed on a running watcher is ignored, so a new name gets
+                ' a new watcher.
+                If fsw IsNot Nothing Then
+                    fsw.Dispose()
                 End If
+                fsw = New FileSystemWatcher()
                 ' The folder becomes Path and the file part becomes Filter, so wildcards in the
                 ' file name act as the filter. Path takes no trailing separator: Mono's watcher
                 ' reports nothing for a folder given with a trailing backslash.
@@ -453,7 +463,7 @@ Public Class CFileWatcher : Implements IDisposable
                                             vCheckFileData.Add(New CFileData())
                                             vCheckFileData(vCheckFileData.Count - 1).Filename = sList(iCnt)
                                         Next
-                                    Else
+                                    ElseIf modFile._Exist(stPrivate.Filename, _TimeoutCheckFile) Then
                                         vCheckFileData.Add(New CFileData())
                                         vCheckFileData(vCheckFileData.Count - 1).Filename = stPrivate.Filename
                                     End If

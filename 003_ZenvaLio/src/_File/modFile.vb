@@ -1484,6 +1484,9 @@ Public Module modFile
             'Assume result
             _Copy = False
 
+            '先の削除
+            Call _Delete(Target, TimeoutDefault)
+
             'ファイルの存在
             If _Exist(Source, TimeoutDefault) Then
                 'エラーリセット
@@ -1491,9 +1494,9 @@ Public Module modFile
                 'Catch errors here
                 Try
                     'Copy
-                    ' The target is overwritten only by a copy that succeeds; a missing source
-                    ' returns False and leaves the target as it was.
-                    My.Computer.FileSystem.CopyFile(Source, Target, True)
+                    Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(Source, Target, showUI, onUserCancel)
+                    ' When the source is missing, False is returned and the target has already
+                    ' been deleted above.
                     _Copy = True
                 Catch ex As Exception
                     'エラー発生

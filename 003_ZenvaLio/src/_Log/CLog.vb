@@ -373,14 +373,19 @@ Public Class CLog
             Try
 
                 ' All files matching the prefix and suffix are removed from the folders for two
-                ' years ago and one year ago, in that order.
+                ' years ago and one year ago, in that order, when that whole year lies before the
+                ' cutoff day's year; the cutoff's own year is left to the month and day passes.
                 For iCnt = 2 To 1 Step -1
                     dEarly = dNow.AddYears(-iCnt)
 
-                    sbPath.Clear()
-                    sbPath.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dEarly), _FilePrefix, _FileSuffix)
-                    modFile._List(sbPath.ToString, vFiles)
-                    For Each sFile As String In vFiles : Call modFile._Delete(sFile) : Next
+                    If dEarly.Year < dNow.AddDays(-Me._MaxDay).Year Then
+                        sbPath.Clear()
+                        sbPath.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dEarly), _FilePrefix, _FileSuffix)
+                        modFile._List(sbPath.ToString, vFiles)
+                        For Each sFile As String In vFiles
+                            Call modFile._Delete(sFile)
+                        Next
+                    End If
                     dEarly = Nothing
                 Next
                 ' Files dated before the cutoff day are deleted; the cutoff day itself is kept.
@@ -400,7 +405,9 @@ Public Class CLog
                     sbPath.Clear()
                     sbPath.AppendFormat("{0}{1}*{2}.txt", sSubFolder, iCnt.ToString("00"), _FileSuffix)
                     modFile._List(sbPath.ToString, vFiles)
-                    For Each sFile As String In vFiles : Call modFile._Delete(sFile) : Next
+                    For Each sFile As String In vFiles
+                        Call modFile._Delete(sFile)
+                    Next
                 Next
 
                 sSubFolder = Nothing

@@ -365,14 +365,18 @@ Namespace _Log
                 Const _PrepareYears As Int32 = 2
 
                 Try
-                    'Delete foder 1 to "_PrepareYears"
+                    'Delete foder 1 to "_PrepareYears" when that whole year lies before the cutoff's year
                     iCntDay = _PrepareYears
                     Do
                         dMaxDate = dNow.AddYears(-iCntDay)
-                        sGet.Clear()
-                        sGet.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dMaxDate), _FilePrefix, _FileSuffix)
-                        _File.modFile._List(sGet.ToString, vFiles)
-                        For Each sFile As String In vFiles : _File.modFile._Delete(sFile) : Next
+                        If dMaxDate.Year < dNow.AddDays(-_MaxDay).Year Then
+                            sGet.Clear()
+                            sGet.AppendFormat("{0}{1}*{2}.txt", _GetFolder(dMaxDate), _FilePrefix, _FileSuffix)
+                            _File.modFile._List(sGet.ToString, vFiles)
+                            For Each sFile As String In vFiles
+                                _File.modFile._Delete(sFile)
+                            Next
+                        End If
                         dMaxDate = Nothing
 
                         iCntDay -= 1 : If iCntDay < 1 Then Exit Do
@@ -392,7 +396,9 @@ Namespace _Log
                         sGet.Clear()
                         sGet.AppendFormat("{0}{1}*{2}.txt", sFolder, iCntDay.ToString("00"), _FileSuffix)
                         _File.modFile._List(sGet.ToString, vFiles)
-                        For Each sFile As String In vFiles : _File.modFile._Delete(sFile) : Next
+                        For Each sFile As String In vFiles
+                            _File.modFile._Delete(sFile)
+                        Next
                     Next
                     'Delete Day Break
                     sFolder = "" : sFolder = Nothing
