@@ -255,4 +255,15 @@ Public Class FileTests
         Assert.True(oThread.IsAlive)
         oThread.Abort()
     End Sub
+
+    <Fact>
+    Public Sub LockIsTakenOnceItsHolderUnlocks()
+        Dim oLock As New ZenvaLio._Sync.CLock With {.TimeOutMS = 10000}
+        oLock._Lock("k", "first")
+        Dim oThread As New Threading.Thread(Sub() oLock._Lock("k", "second")) With {.IsBackground = True}
+        oThread.Start()
+        Assert.False(oThread.Join(300))
+        oLock._UnLock("k")
+        Assert.True(oThread.Join(2000))
+    End Sub
 End Class

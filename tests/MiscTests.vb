@@ -207,11 +207,17 @@ Public Class MiscTests
             Assert.True(WaitFor(Function() vReceived.Count > 0, 3000))
             oReader._Stop()
             Assert.Equal(New Byte() {7, 8, 9}, vReceived(0))
+            Dim vFull = Enumerable.Range(1, 100).Select(Function(i) CByte(i)).ToArray()
+            Assert.True(oWriter._Write(vFull))
+            Assert.Equal(vFull, oWriter._Read())
+            Assert.False(oWriter._Write(New Byte(100) {}))
         End Using
 
         Using oWriter As New CMemoryFile_Writer(CMemoryFile_Writer.EnumMode.Parse, 256), oReader As New CMemoryFile_Reader(CMemoryFile_Reader.EnumMode.Parse, 256)
             Assert.True(oWriter._Open(sName & "p"))
             Assert.True(oReader._Open(sName & "p"))
+            ' The ring of 256 bytes keeps its 2-byte tail header, a record's prefix and terminator.
+            Assert.False(oWriter._Write(New String("x"c, 251)))
             Dim vText As New List(Of String)
             AddHandler oReader._evReceived, Sub(v) vText.AddRange(v)
             oReader._Read()

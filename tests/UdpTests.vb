@@ -44,37 +44,67 @@ Public Class UdpTests
     End Sub
 
     <Fact>
+    Public Sub ASendAfterAFailedOneArrives()
+        Dim iPort = FreeUdpPort()
+        Dim oSend As New ZenvaLio._Udp.CSend
+        Dim vErrors As New ConcurrentQueue(Of ZenvaLio._Udp.CSend.EnumSendError)
+        AddHandler oSend._evError, Sub(k, t, v) vErrors.Enqueue(t)
+        oSend._Connect("127.0.0.1", iPort)
+        oSend._Send("nobody listens")
+        Threading.Thread.Sleep(200)
+        oSend._Send("nobody listens")
+        Assert.True(WaitFor(Function() vErrors.Count > 0, 3000))
+        Dim oReceive As New ZenvaLio._Udp.CReceive
+        Dim vReceived As New ConcurrentQueue(Of String)
+        AddHandler oReceive._evReceive, Sub(k, d) vReceived.Enqueue(d.Value)
+        oReceive._Connect(iPort)
+        oSend._Send("now heard")
+        Assert.True(WaitFor(Function() vReceived.Contains("now heard"), 3000))
+        oSend._Disconnect()
+        oReceive._Disconnect()
+    End Sub
+
+    <Fact>
     Public Sub BigDataArrivesOnceAndWhole()
         Dim iPort = FreeUdpPort()
         Dim oReceive As New ZenvaLio._UdpBigData.CReceive
-        ' The retry timeouts start at tens of milliseconds; more tries leave room for a slow start.
-        Dim oSend As New ZenvaLio._UdpBigData.CSend With {._MaxTryToSend = 20}
+        Dim oSend As New ZenvaLio._UdpBigData.CSend
         Dim vReceived As New ConcurrentQueue(Of String)
+        Dim vArrays As New ConcurrentQueue(Of Byte())
         Dim vEnded As New ConcurrentQueue(Of String)
         Dim vErrors As New ConcurrentQueue(Of String)
-        AddHandler oReceive._evReceive, Sub(k, d) vReceived.Enqueue(d.Value)
+        AddHandler oReceive._evReceive, Sub(k, d)
+                                            vArrays.Enqueue(d.vArray)
+                                            vReceived.Enqueue(d.Value)
+                                        End Sub
         AddHandler oSend._evSend, Sub(k, id, s, v) If s = ZenvaLio._Udp.EnumSendStatus.End AndAlso id <> "" Then vEnded.Enqueue(id)
         AddHandler oSend._evError, Sub(k, id, t, v) vErrors.Enqueue(id)
         oReceive._Connect(iPort)
         oSend._Connect("127.0.0.1", iPort)
         Try
+            ' Each payload spans several chunks of 35000 bytes: the Greek text counts two bytes a letter.
             Dim sText = String.Concat(Enumerable.Range(0, 8000).Select(Function(i) (i Mod 9973).ToString("0000000000")))
-            Dim sBytes = String.Concat(Enumerable.Range(0, 5000).Select(Function(i) (i * 7).ToString("0000000000")))
+            Dim sGreek = New String("λ"c, 60000)
+            Dim vBytes(79999) As Byte
+            Call New Random(1).NextBytes(vBytes)
             Dim vIDs As New List(Of String) From {
                 oSend._Send(sText),
                 oSend._Send(sText, "", True),
-                oSend._Send(Text.Encoding.UTF8.GetBytes(sBytes)),
-                oSend._Send(Text.Encoding.UTF8.GetBytes(sBytes), "", True)}
-            Assert.True(WaitFor(Function() vEnded.Count = 4 AndAlso vReceived.Count >= 4, 15000))
+                oSend._Send(sGreek),
+                oSend._Send(vBytes),
+                oSend._Send(vBytes, "", True)}
+            Assert.True(WaitFor(Function() vEnded.Count = 5 AndAlso vReceived.Count >= 5, 15000))
             Threading.Thread.Sleep(300)
             Assert.Equal(vIDs, vEnded.ToList())
-            Assert.Equal({sText, sText, sBytes, sBytes}, vReceived.ToArray())
+            Assert.Equal({sText, sText, sGreek}, vReceived.Take(3).ToArray())
+            Assert.Equal({vBytes, vBytes}, vArrays.Skip(3).ToArray())
 
-            oSend._Send_Async("short async")
+            ' A plain message shorter than a header, though it starts with the header's letters.
+            oSend._Send_Async("BDH short")
             oSend._Send_Async(Text.Encoding.UTF8.GetBytes("async bytes"))
-            Assert.True(WaitFor(Function() vReceived.Count = 6, 3000))
+            Assert.True(WaitFor(Function() vReceived.Count = 7, 3000))
             Threading.Thread.Sleep(500)
-            Assert.Equal({"short async", "async bytes"}, vReceived.Skip(4).ToArray())
+            Assert.Equal({"BDH short", "async bytes"}, vReceived.Skip(5).ToArray())
             Assert.Empty(vErrors)
         Finally
             oSend._Disconnect()

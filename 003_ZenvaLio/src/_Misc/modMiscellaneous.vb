@@ -2434,8 +2434,10 @@ Namespace _Misc
 
                 ' Funziona solo se array non è più grande
                 Try
-                    ' Data longer than Size is refused and nothing is framed.
-                    If vArray.Length <= stPrivate.Size Then
+                    ' Data that does not fit is refused and nothing is framed: in Parse mode the ring
+                    ' also holds the tail header and the record's prefix and terminator, in Bytes
+                    ' mode Size already counts the 6 header bytes.
+                    If vArray.Length <= stPrivate.Size - If(stPrivate.Mode = EnumMode.Parse, 3 * stPrivate.PrefixLength, If(stPrivate.Mode = EnumMode.Bytes, 6, 0)) Then
                         Select Case stPrivate.Mode
                             Case CMemoryFile_Writer.EnumMode.Parse
                                 ' Scrivi array in memory

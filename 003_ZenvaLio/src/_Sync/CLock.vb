@@ -174,6 +174,31 @@ Namespace _Sync
             MT = Nothing
         End Sub
 
+        ''' <summary>
+        ''' Lowers the key's holder count under the entry's guard, as _Lock takes it, so a waiter
+        ''' gets the key once the count reaches 0. An unknown key is left alone.
+        ''' </summary>
+        Public Sub _UnLock(Key As String)
+            Dim lIdLock As Long
+
+            Do
+                If Threading.Interlocked.Read(Synch.lCLock) = 0 AndAlso Threading.Interlocked.Read(Synch.lMT) = 0 Then
+                    Try
+                        lIdLock = LockIndex(Key)
+                        If 0 > lIdLock Then Exit Do
+                        If Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 1) = 0 Then
+                            If Locks(lIdLock).lCnt > 0 Then Locks(lIdLock).lCnt -= 1
+                            Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 0)
+                            Exit Do
+                        End If
+                    Catch ex As Exception
+
+                    End Try
+                End If
+                Threading.Thread.Sleep(5)
+            Loop
+        End Sub
+
     End Class
 
 End Namespace

@@ -237,6 +237,10 @@ Public Class CSend
             stPrivate.Value = Value
             arrvByte = stPrivate.oEncoding.GetBytes(stPrivate.Value)
             If stPrivate.oClient IsNot Nothing Then
+                ' Under Mono a connected client drops its connection after a failed send.
+                If stPrivate.oClient.Client.Connected = False Then
+                    stPrivate.oClient.Connect(CType(_Ip_GetAddressNetwork(Me._Remote.Address, Me._Remote.Port), IPEndPoint))
+                End If
                 stPrivate.oClient.BeginSend(arrvByte, arrvByte.Length, stPrivate.oAsyncSend, stPrivate.oClient)
                 RaiseEvent _evSend(_Key, EnumSendStatus.Start, stPrivate.Value)
             End If
@@ -255,6 +259,9 @@ Public Class CSend
             ' unchanged.
             stPrivate.Value = stPrivate.oEncoding.GetString(vByte)
             If stPrivate.oClient IsNot Nothing Then
+                If stPrivate.oClient.Client.Connected = False Then
+                    stPrivate.oClient.Connect(CType(_Ip_GetAddressNetwork(Me._Remote.Address, Me._Remote.Port), IPEndPoint))
+                End If
                 stPrivate.oClient.BeginSend(vByte, vByte.Length, stPrivate.oAsyncSend, stPrivate.oClient)
                 RaiseEvent _evSend(_Key, EnumSendStatus.Start, stPrivate.Value)
             End If

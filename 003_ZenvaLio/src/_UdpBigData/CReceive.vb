@@ -246,7 +246,7 @@ Public Class CReceive
 	End Sub
 	Private Function _ExistHeader(Value As String) As Boolean
 		Dim bValue As Boolean = False
-		If Value.StartsWith("BDH") AndAlso Value.Substring(66, 1) = " " Then
+		If Value.Length > 66 AndAlso Value.StartsWith("BDH") AndAlso Value.Substring(66, 1) = " " Then
 			Dim sTypeHeader As String = Value.Substring(3, 1)
 			Select Case sTypeHeader
 				Case "S", "D"
@@ -377,11 +377,16 @@ Public Class CReceive
 							Next
 							vReceive(iIndex)._Close()
 							oReceiveList = vReceive(iIndex).vValue(0)
+							' The bytes of each chunk follow its 67-byte header.
+							Dim vJoined As New List(Of Byte)(oReceiveList.Data.vArray.Skip(67))
 							For j = 1 To vReceive(iIndex).vValue.Count - 1
 								oReceiveList.Data.Value &= vReceive(iIndex).vValue(j).Data.Value
+								vJoined.AddRange(vReceive(iIndex).vValue(j).Data.vArray.Skip(67))
 							Next
+							oReceiveList.Data.vArray = vJoined.ToArray
 							vReceive.RemoveAt(iIndex)
 							If oReceiveList.Data.Value.StartsWith("ZIP/") Then
+								oReceiveList.Data.vArray = oZip._Decompress(Convert.FromBase64String(oReceiveList.Data.Value.Substring(4)))
 								oReceiveList.Data.Value = oZip._Decompress(oReceiveList.Data.Value.Substring(4))
 							End If
 							

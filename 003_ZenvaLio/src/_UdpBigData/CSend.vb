@@ -102,6 +102,13 @@ Public Class CSend
                     ' For example, Length 80000 with MaxSize 35000 gives ranges 0-34999,
                     ' 35000-69999 and 70000-79999, so iPacketMax is 3.
                     MaxRange = (Math.Min(ii + MaxSize, Length) - 1)
+                    ' A text chunk is cut until it fits in MaxSize bytes once encoded; each pass
+                    ' takes off a third of the excess, as no character encodes to more than three.
+                    Do While vByte Is Nothing AndAlso MaxRange > ii
+                        Dim iExcess As Integer = Text.Encoding.UTF8.GetByteCount(Value.Substring(ii, MaxRange - ii + 1)) - MaxSize
+                        If iExcess <= 0 Then Exit Do
+                        MaxRange -= Math.Max(1, iExcess \ 3)
+                    Loop
                     vRangeMin.Add(ii)
                     vRangeMax.Add(MaxRange)
                     ii = MaxRange + 1
@@ -522,7 +529,9 @@ Public Class CSend
                     _Execute_Send(iSending, iSend)
                     ' Nothing acknowledges a send without a header: it is done once it is out.
                     If Not vSend(iSend).bWithAcknowledge Then
-                        vSending(iSending)._Close() : vSending.RemoveAt(iSending) : vSend.RemoveAt(iSend)
+                        vSending(iSending)._Close()
+                        vSending.RemoveAt(iSending)
+                        vSend.RemoveAt(iSend)
                         stPrivate.Status = Enum_Status.None
                     End If
                 Catch ex As Exception
@@ -585,8 +594,8 @@ Public Class CSend
             Dim iMin As Integer, iMax As Integer
             vSend(iSend)._Packet_Range(iMin, iMax)
             ' Rebinds the timeout bucket to this chunk's size in KB, rounded. For example, 35000
-            ' bytes gives bucket 35 and 15000 gives 15.
-            vSending(iSending).IndexTimeOut = CInt((iMax - iMin + 1) / 1000)
+            ' bytes gives bucket 35 and 15000 gives 15; past the last bucket (70) the last is used.
+            vSending(iSending).IndexTimeOut = Math.Min(CInt((iMax - iMin + 1) / 1000), vTimeOut.Count - 1)
             Dim Port_Local As Integer
             If vSend(iSend).bWithAcknowledge Then
                 If _AcknowledgeOnSameChannel = False Then
