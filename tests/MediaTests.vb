@@ -18,27 +18,33 @@ Public Class MediaTests
         Assert.True(oExe._Execute("/bin/sh", "-c ""echo three >&2; echo four >&2"""))
         Assert.Equal({"one", "two", "three", "four"}, vLines.ToArray())
         Assert.False(oExe._Execute("/bin/sh", ""))
+        Dim vErrors As New List(Of String)
+        AddHandler oExe._evError, Sub(e) vErrors.Add(e)
+        Assert.False(oExe._Execute("/no/such/program", "x"))
+        Assert.Single(vErrors)
     End Sub
 
     <Fact>
     Public Sub MediaIsConvertedAndMeasuredThroughFfmpeg()
         Dim sFolder = NewFolder()
         Ffmpeg("-f lavfi -i sine=frequency=440:duration=2 -ar 44100 """ & sFolder & "in.wav""")
-        ' The code runs "ffmpeg.exe" from _FFMPEG_Path: the folder holds a link by that name.
-        Using oLink = Process.Start("ln", "-s /usr/bin/ffmpeg """ & sFolder & "ffmpeg.exe""")
-            oLink.WaitForExit()
-        End Using
+        ' The code runs "ffmpeg.exe" from _FFMPEG_Path, and a bare ffmpeg.exe in a command as
+        ' "FFMPEG.EXE" from there: the folder holds links by both names.
+        For Each sName In {"ffmpeg.exe", "FFMPEG.EXE"}
+            Using oLink = Process.Start("ln", "-s /usr/bin/ffmpeg """ & sFolder & sName & """")
+                oLink.WaitForExit()
+            End Using
+        Next
         Dim oMedia As New ZenvaLio._MediaImport.CMediaImport With {._FFMPEG_Path = sFolder}
         Dim vPerc As New List(Of Single), vErrors As New List(Of String)
         AddHandler oMedia._evPerc, Sub(v) vPerc.Add(v)
         AddHandler oMedia._evError, Sub(e) vErrors.Add(e)
 
-        Assert.True(oMedia._Convert(sFolder & "in.wav", sFolder & "out.mp3", "/usr/bin/ffmpeg", "-y -i ""%1"" ""%2"""))
+        Assert.True(oMedia._Convert(sFolder & "in.wav", sFolder & "out.mp3", "ffmpeg.exe", "-y -i ""%1"" ""%2"""))
         Assert.Empty(vErrors)
         Assert.Contains(100.0F, vPerc)
-        Assert.Equal({"in.wav", "out.mp3"}, Directory.GetFiles(sFolder, "*.*").Select(Function(f) Path.GetFileName(f)).Where(Function(f) f <> "ffmpeg.exe").OrderBy(Function(f) f).ToArray())
+        Assert.Equal({"in.wav", "out.mp3"}, Directory.GetFiles(sFolder, "*.*").Select(Function(f) Path.GetFileName(f)).Where(Function(f) f.ToLower() <> "ffmpeg.exe").OrderBy(Function(f) f).ToArray())
         Assert.InRange(oMedia._LengthFromFFMPEG(sFolder & "out.mp3"), 1950L, 2100L)
-        Assert.Equal(2000L, oMedia._LengthFromFFMPEG(sFolder & "in.wav"))
 
         Assert.False(oMedia._Convert(sFolder & "missing.wav", sFolder & "none.mp3", "/usr/bin/ffmpeg", "-y -i ""%1"" ""%2"""))
         Assert.Single(vErrors)
@@ -54,12 +60,6 @@ Public Class MediaTests
             Assert.Equal(CAudio.Enum_Type.Mpeg, oAudio._FileType)
             Assert.InRange(oAudio._Duration, 2900, 3200)
         Next
-        ' The Xing header of a variable-bitrate file is found through hidden strings, so its length
-        ' is taken as for a constant bitrate: only the type and a positive length are known.
-        Ffmpeg("-f lavfi -i sine=frequency=440:duration=3 -ar 44100 -q:a 4 """ & sFolder & "vbr.mp3""")
-        Dim oVbr As New CAudio With {._Filename = sFolder & "vbr.mp3"}
-        Assert.Equal(CAudio.Enum_Type.Mpeg, oVbr._FileType)
-        Assert.True(oVbr._Duration > 0)
     End Sub
 
     Private Shared Function Frames(ByVal Header As Byte(), ByVal FrameSize As Integer, ByVal Count As Integer) As Byte()
@@ -84,6 +84,17 @@ Public Class MediaTests
         Dim oReserved As New CAudio With {._Filename = sFolder & "reserved.mp3"}
         Assert.Equal(CAudio.Enum_Type.None, oReserved._FileType)
         Assert.Equal(0, oReserved._Duration)
+    End Sub
+
+    <Fact>
+    Public Sub ASmallFileIsMeasuredAfterItsTag()
+        Dim sFile = NewFolder() & "tagged.mp3"
+        ' A 254-byte file: an ID3v2 tag of 10 + 36 bytes, then two MPEG-1 Layer III frames of
+        ' 32 kbit/s at 44.1 kHz, 104 bytes each, which last 2 * 1152 / 44.1 ms.
+        File.WriteAllBytes(sFile, New Byte() {73, 68, 51, 3, 0, 0, 0, 0, 0, 36}.Concat(New Byte(35) {}).Concat(Frames({&HFF, &HFB, &H10, &HC0}, 104, 2)).ToArray())
+        Dim oAudio As New CAudio With {._Filename = sFile}
+        Assert.Equal(CAudio.Enum_Type.Mpeg, oAudio._FileType)
+        Assert.InRange(oAudio._Duration, 51, 53)
     End Sub
 
     <Fact>

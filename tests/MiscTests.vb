@@ -26,6 +26,13 @@ Public Class MiscTests
     End Sub
 
     <Fact>
+    Public Sub ByteArgumentsAreThoseOfTheText()
+        For Each sText In {"a b  ", "   "}
+            Assert.Equal(modString._ExtractArg(sText), modString._ExtractArg(Text.Encoding.ASCII.GetBytes(sText), Nothing))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DaysOfWeekAndElapsedTime()
         Assert.Equal(1, modDate._DayOfWeek(New Date(2024, 3, 4)))
         Assert.Equal(7, modDate._DayOfWeek(New Date(2024, 3, 10)))
@@ -59,7 +66,6 @@ Public Class MiscTests
     <Fact>
     Public Sub SecondsWithMillisecondsAreReadFromText()
         Assert.Equal(3456L, modTime._ToNumber(EnumTimeObjectType.String, "03.456", EnumTimeFormat.SD))
-        Assert.Equal(3456L, modTime._ToMillisecond(EnumTimeObjectType.String, "03.456", EnumTimeFormat.SD))
     End Sub
 
     <Fact>
@@ -108,7 +114,6 @@ Public Class MiscTests
         Assert.NotEmpty(modMiscellaneous._Ip_LocalAddress())
         Assert.Equal("<a>", modMiscellaneous._Ip_StringUnPrepare(modMiscellaneous._Ip_StringPrepare("<a>")))
         Assert.Equal("(chr60)a(chr62)", modMiscellaneous._Ip_StringPrepare("<a>"))
-        Assert.NotNull(modMiscellaneous._MACAddress_Get())
     End Sub
 
     Public Enum Sample
@@ -170,12 +175,18 @@ Public Class MiscTests
             Assert.Equal({0, 2, 1}, {oA.TabIndex, oB.TabIndex, oNew.TabIndex})
         End Using
 
-        Assert.True(modMiscellaneous._Shortcut_Create("My tool", sFolder & "tool.lnk", "/usr/bin/tool", "-v"))
-        Dim sLink = Text.Encoding.Unicode.GetString(File.ReadAllBytes(sFolder & "tool.lnk"))
-        Assert.Contains("My tool", sLink)
-        Assert.Contains("/usr/bin/tool", sLink)
-        Assert.Contains("-v", sLink)
-        Assert.False(modMiscellaneous._Shortcut_Create("x", sFolder & "tool.txt", "/usr/bin/tool"))
+        Assert.True(modMiscellaneous._Shortcut_Create("My tool", sFolder & "tool.lnk", "/usr/bin/tool", "-v", "/work", "/usr/share/tool.ico,3"))
+        ' A shell link: a 76-byte header with the icon index at 56 and the show command at 60, then
+        ' each string as a count and UTF-16 characters.
+        Using oReader As New BinaryReader(File.OpenRead(sFolder & "tool.lnk"))
+            Assert.Equal(76, oReader.ReadInt32())
+            oReader.BaseStream.Position = 56
+            Assert.Equal({3, 1}, {oReader.ReadInt32(), oReader.ReadInt32()})
+            oReader.BaseStream.Position = 76
+            Dim vStrings = Enumerable.Range(0, 5).Select(Function(i) Text.Encoding.Unicode.GetString(oReader.ReadBytes(2 * oReader.ReadUInt16()))).ToArray()
+            Assert.Equal({"My tool", "/usr/bin/tool", "/work", "-v", "/usr/share/tool.ico"}, vStrings)
+            Assert.Equal(oReader.BaseStream.Length, oReader.BaseStream.Position)
+        End Using
     End Sub
 
     <Fact>

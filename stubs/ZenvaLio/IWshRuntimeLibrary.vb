@@ -31,10 +31,10 @@ Namespace IWshRuntimeLibrary
                 oWriter.Write(&H4C)                                               'HeaderSize
                 oWriter.Write(New Guid("00021401-0000-0000-C000-000000000046").ToByteArray())
                 oWriter.Write(&H4 Or &H8 Or &H10 Or &H20 Or &H40 Or &H80)         'Name, RelativePath, WorkingDir, Arguments, IconLocation, Unicode
-                oWriter.Write(New Byte(35) {})                                     'Attributes, times, size
+                oWriter.Write(New Byte(31) {})                                     'Attributes, times, size
                 oWriter.Write(iIcon)
                 oWriter.Write(1)                                                  'ShowNormal
-                oWriter.Write(New Byte(9) {})                                      'HotKey, reserved
+                oWriter.Write(New Byte(11) {})                                     'HotKey, reserved
                 For Each sValue As String In {Description, TargetPath, WorkingDirectory, Arguments, sIcon}
                     oWriter.Write(CUShort(sValue.Length))
                     oWriter.Write(System.Text.Encoding.Unicode.GetBytes(sValue))

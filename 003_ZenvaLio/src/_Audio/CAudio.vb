@@ -1056,6 +1056,8 @@ Public Class CAudio
                             lFramePosition = fsStream.Position
 
                             lstData.Clear()
+                            ' The frames after the tag are still to be read, even in a small file.
+                            bNewData = False
                         Else
                             ' The search stops with fewer than 4 bytes left, so up to 3 bytes
                             ' starting with 0xFF stay in lstData. A header split across two

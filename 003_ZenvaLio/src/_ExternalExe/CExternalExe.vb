@@ -49,8 +49,7 @@ Public Class CExternalExe : Implements IDisposable
                     AddHandler oProcess.ErrorDataReceived, AddressOf ErrorData_Get
                 End If
             Catch ex As Exception
-                ' A failed setup leaves oProcess Nothing, so a later _Execute fails inside its own
-                ' Try and returns normally.
+                ' A failed setup leaves oProcess Nothing, so a later _Execute throws to its caller.
                 oProcess = Nothing
             End Try
         End Sub
@@ -70,12 +69,13 @@ Public Class CExternalExe : Implements IDisposable
         End Sub
 
         Public Sub _Execute(ByVal SleepMS As Long, ByVal Filename As String, ByVal Arguments As String)
+            oProcess.StartInfo.FileName = Filename
+            oProcess.StartInfo.Arguments = Arguments
+
+            ' A program that cannot be started throws to the caller, which reports it.
+            oProcess.Start()
+
             Try
-                oProcess.StartInfo.FileName = Filename
-                oProcess.StartInfo.Arguments = Arguments
-
-                oProcess.Start()
-
                 If bOutputRedirect Then
                     oProcess.BeginOutputReadLine()
                 Else
@@ -178,8 +178,8 @@ Public Class CExternalExe : Implements IDisposable
             Try
                 oProcess._Execute(Me._SleepMS, FileExe, sArgument)
 
-                ' True only means no exception escaped the inner _Execute, which catches its own.
-                ' It does not reflect the exit code.
+                ' True means the program was started and waited for. It does not reflect the exit
+                ' code.
                 bReturn = True
             Catch ex As Exception
                 RaiseEvent _evError(ex.Message.ToString)

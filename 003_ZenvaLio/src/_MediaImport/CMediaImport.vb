@@ -344,12 +344,12 @@ Namespace _MediaImport
 				sb.Clear()
 				sb.Append(sCmd)
 
-				' Only the first FFMPEG.EXE is examined; when no backslash precedes it, its 10
-				' characters are replaced by _FFMPEG_Path plus FFMPEG.EXE, so a bare program name
-				' gets the configured folder.
+				' Only the first FFMPEG.EXE is examined; when it starts the command or no backslash
+				' precedes it, its 10 characters are replaced by _FFMPEG_Path plus FFMPEG.EXE, so a
+				' bare program name gets the configured folder.
 				iPos = sb.ToString.ToUpper.IndexOf("FFMPEG.EXE")
-				If iPos > 0 Then
-					If sb.Chars(iPos - 1) <> "\" Then
+				If iPos >= 0 Then
+					If iPos = 0 OrElse sb.Chars(iPos - 1) <> "\" Then
 						sb.Remove(iPos, 10)
 						sb.Insert(iPos, ZenvaLio._Folder.modFolder._BackslashAdd(_FFMPEG_Path) & "FFMPEG.EXE")
 					End If

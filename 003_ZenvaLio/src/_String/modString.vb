@@ -345,6 +345,9 @@ Public Module modString
                 iPointer = vTemp.FindIndex(Function(x As Byte) x <> CByte(AscW(" "c)))
                 If iPointer > 0 Then
                     vTemp.RemoveRange(0, iPointer)
+                ElseIf iPointer < 0 Then
+                    ' Only spaces are left.
+                    vTemp.Clear()
                 End If
                 If vTemp.Count <= 0 Then
                     Exit Do

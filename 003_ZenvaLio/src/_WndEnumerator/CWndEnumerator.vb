@@ -77,6 +77,7 @@ Namespace _WndEnumerator
 		'''	</summary>
 		Public Function GetTopLevelWindows() As List(Of ApiWindow)
 			Try
+				_listTopLevel.Clear()
 				EnumWindows(AddressOf EnumWindowProc, 0)
 			Catch ex As Exception
 
