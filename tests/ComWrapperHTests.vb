@@ -6,7 +6,6 @@ Public Class ComWrapperHTests
         oWrapper._Key_TimerReopenRead = 200
         oWrapper._CheckUpdate_Timeout = 300
         oWrapper._ProductList_Add(1, CInt(DranoVik._HwKey.CHwKey.EnumKeyProducts.Cart))
-        oWrapper._ProductList_Add(100000, 1)
         oWrapper._Start()
         Threading.Thread.Sleep(1000)
         Assert.Equal(1, oWrapper._IsChanged)

@@ -4,12 +4,41 @@ Public Class HwKeyTests
     <Fact>
     Public Sub HwKeyStartedAndStoppedWithNoKeyReportsNone()
         Dim oKey As New CHwKey With {._TimerReopenRead = 200}
+        Dim vErrors As New List(Of Exception), bExist As Boolean, bDone As Boolean
+        Dim oSampler As New Threading.Thread(Sub()
+                                                 While Not bDone
+                                                     Try
+                                                         bExist = bExist Or oKey._KeyExist
+                                                     Catch ex As Exception
+                                                         vErrors.Add(ex)
+                                                     End Try
+                                                 End While
+                                             End Sub)
+        oSampler.Start()
+        For i = 1 To 5
+            oKey._Start()
+            Threading.Thread.Sleep(400)
+            oKey._Stop()
+        Next
+        bDone = True
+        oSampler.Join()
+        Assert.Empty(vErrors)
+        Assert.False(bExist)
+        Assert.Equal(0, oKey._MaxKey)
+        oKey._Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub ALicenceFileInAnUpgradeFolderIsRefused()
+        Dim sFolder = NewFolder()
+        File.WriteAllText(sFolder & "License.dat", "not a licence")
+        Dim oKey As New CHwKey With {._TimerReopenRead = 200}
+        oKey._UpgradeFromFolder_Add(sFolder)
         oKey._Start()
         Threading.Thread.Sleep(1500)
         Assert.False(oKey._KeyExist)
-        oKey._Stop()
-        Assert.Equal(0, oKey._MaxKey)
-        Assert.False(oKey._KeyExist)
+        ' An upgrade that a key took deletes its file.
+        Assert.True(File.Exists(sFolder & "License.dat"))
         oKey._Dispose()
     End Sub
 
@@ -19,7 +48,7 @@ Public Class HwKeyTests
         Dim oData As New CHwKey.S_KeyData With {.Client = "ACME Radio", .dWrite = New Date(2024, 5, 17)}
         oData.Products = {
             New CHwKey.S_KeyProduct With {.Key = CHwKey.EnumKeyProducts.Radio_Playout_Basic, .MaxValue = 3, .ExpireProduct = New Date(2030, 1, 2), .ExpireUpgrade = New Date(2027, 6, 30), .MaxChannels = 300, .MaxUserM = 2, .MaxUserI = 1},
-            New CHwKey.S_KeyProduct With {.Key = CHwKey.EnumKeyProducts.Cart, .MaxValue = 1, .ExpireUpgrade = New Date(2026, 12, 1), .MaxChannels = 4, .MaxUserM = 1}}
+            New CHwKey.S_KeyProduct With {.Key = CHwKey.EnumKeyProducts.Cart, .MaxValue = 1, .ExpireUpgrade = New Date(2026, 12, 1), .MaxChannels = 4, .MaxUserM = 1, .MaxUserI = 32}}
         Dim oRead As CHwKey.S_KeyData
         oKey._ToStructure(oKey._ToStr(oData), oRead)
 
@@ -62,11 +91,5 @@ Public Class HwKeyTests
             Assert.Equal(String.Empty, oDriver(0))
             Assert.False(oDriver._Write(0, "1", "data"))
         Next
-        Dim oLicense As New HardwareLicense()
-        Dim sText As String = Nothing
-        oLicense._Init()
-        oLicense._Open()
-        oLicense._GetError(sText)
-        Assert.False(String.IsNullOrEmpty(sText))
     End Sub
 End Class

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The licence check that client programs ask through ComWrapperH: it owns one CHwKey (local keys)
-''' and one CRemote (keys served over UDP), keeps a list of wanted products for each index and
-''' raises _evChanged when the state of an index changes.
+''' and, for each index with a list of wanted products, one CRemote (keys served over UDP, one
+''' product at a time), and raises _evChanged when the state of an index changes.
 ''' </summary>
 Public Class CCheckKey
 
@@ -42,12 +42,15 @@ Public Class CCheckKey
     Public Event _evChanged(ByVal iKey As Integer, ByVal sKey As S_Key)
 
     Private WithEvents m_HwKey As CHwKey
-    Private WithEvents m_Remote As CRemote
+    ' Holds the address, version and timeout that each index's CRemote is given; it is not started.
+    Private ReadOnly m_Remote As CRemote
     Private ReadOnly m_Sync As New Object
     Private ReadOnly m_Lists As New Dictionary(Of Integer, CHwKey.EnumKeyProducts())
     Private ReadOnly m_Raised As New Dictionary(Of Integer, S_Key)
-    Private m_RemoteKey As S_Key
-    Private m_sAsked As String = String.Empty
+    Private ReadOnly m_Remotes As New Dictionary(Of Integer, CRemote)
+    Private ReadOnly m_RemoteKeys As New Dictionary(Of Integer, S_Key)
+    Private ReadOnly m_Asked As New Dictionary(Of Integer, String)
+    Private m_bStarted As Boolean
 
     Public Sub New()
         m_HwKey = New CHwKey
@@ -61,6 +64,9 @@ Public Class CCheckKey
         End Get
         Set(value As String)
             m_Remote._Application_Version = value
+            For Each oRemote As CRemote In m_Remotes.Values
+                oRemote._Application_Version = value
+            Next
         End Set
     End Property
     Public Property _Key_TimerCheck As Integer
@@ -93,6 +99,9 @@ Public Class CCheckKey
         End Get
         Set(value As Integer)
             m_Remote._TimeoutSend = value
+            For Each oRemote As CRemote In m_Remotes.Values
+                oRemote._TimeoutSend = value
+            Next
         End Set
     End Property
 
@@ -102,12 +111,27 @@ Public Class CCheckKey
 
     Public Sub _Start()
         m_HwKey._Start()
-        m_Remote._Start()
+        SyncLock m_Sync
+            m_bStarted = True
+            For Each oRemote As CRemote In m_Remotes.Values
+                oRemote._Start()
+            Next
+        End SyncLock
     End Sub
 
+    ''' <summary>
+    ''' A CRemote is stopped outside the lock, which its thread may be waiting for.
+    ''' </summary>
     Public Sub _Stop()
+        Dim vRemotes() As CRemote
         m_HwKey._Stop()
-        m_Remote._Stop()
+        SyncLock m_Sync
+            m_bStarted = False
+            vRemotes = m_Remotes.Values.ToArray()
+        End SyncLock
+        For Each oRemote As CRemote In vRemotes
+            oRemote._Stop()
+        Next
     End Sub
 
     Public Function _ToStr(ByVal iValue As Integer) As String
@@ -115,7 +139,7 @@ Public Class CCheckKey
     End Function
 
     ''' <summary>
-    ''' The products of every local key, then those the key servers hold.
+    ''' The products of every local key, then those the key servers hold, each server's once.
     ''' </summary>
     Public Function _Products() As S_Product()
         Dim vList As New List(Of S_Product)
@@ -130,23 +154,41 @@ Public Class CCheckKey
         Catch ex As Exception
         End Try
         Try
-            For Each oRemote As CRemote.RemoteEntry In m_Remote._remotes.ToArray()
-                If oRemote.oProducts IsNot Nothing Then vList.AddRange(oRemote.oProducts)
-            Next
+            Dim vServers As New List(Of String)
+            SyncLock m_Sync
+                For Each oIndexRemote As CRemote In m_Remotes.Values
+                    For Each oRemote As CRemote.RemoteEntry In oIndexRemote._remotes.ToArray()
+                        If oRemote.oProducts IsNot Nothing AndAlso Not vServers.Contains(oRemote.sRemote) Then
+                            vServers.Add(oRemote.sRemote)
+                            vList.AddRange(oRemote.oProducts)
+                        End If
+                    Next
+                Next
+            End SyncLock
         Catch ex As Exception
         End Try
         Return vList.ToArray()
     End Function
 
     ''' <summary>
-    ''' Keeps the wanted products of an index (an empty array clears them) and evaluates it.
+    ''' Keeps the wanted products of an index (an empty array clears them) and evaluates it. The
+    ''' index's CRemote is made when it first gets a list, and runs while the others do.
     ''' </summary>
     Public Sub _Product_List(ByVal iIndex As Integer, ByVal Products() As CHwKey.EnumKeyProducts)
         SyncLock m_Sync
             m_Lists(iIndex) = If(Products Is Nothing, New CHwKey.EnumKeyProducts() {}, CType(Products.Clone(), CHwKey.EnumKeyProducts()))
+            If Not m_Remotes.ContainsKey(iIndex) Then m_Remotes(iIndex) = m_NewRemote(iIndex)
             m_Evaluate(iIndex)
+            If m_bStarted Then m_Remotes(iIndex)._Start()
         End SyncLock
     End Sub
+
+    Private Function m_NewRemote(ByVal iIndex As Integer) As CRemote
+        Dim oRemote As New CRemote With {._Address = m_Remote._Address, ._Application_Version = m_Remote._Application_Version, ._TimeoutSend = m_Remote._TimeoutSend}
+        AddHandler oRemote._evAdded, Sub(sender, bValue, Value, ValueAux) m_RemoteAnswer(iIndex, If(bValue, Value, Nothing))
+        AddHandler oRemote._evChanged, Sub(sender, Value, ValueAux) m_RemoteAnswer(iIndex, Value)
+        Return oRemote
+    End Function
 
     Private Sub m_EvaluateAll()
         SyncLock m_Sync
@@ -158,14 +200,15 @@ Public Class CCheckKey
 
     ''' <summary>
     ''' The first product of the list that a local key carries decides; else the answer of the key
-    ''' server, which is asked for the first product. _evChanged is raised when the result differs
-    ''' from the last one raised for the index.
+    ''' server to the index's CRemote, which asks for the first product. _evChanged is raised when
+    ''' the result differs from the last one raised for the index.
     ''' </summary>
     Private Sub m_Evaluate(ByVal iIndex As Integer)
         Dim oKey As New S_Key With {.Remote = String.Empty}
         Dim vList() As CHwKey.EnumKeyProducts = m_Lists(iIndex)
         Dim bFound As Boolean = False
-        Dim oLast As S_Key
+        Dim oLast, oRemoteKey As S_Key
+        Dim sAsked As String = Nothing
 
         Try
             For Each eProduct As CHwKey.EnumKeyProducts In vList
@@ -197,14 +240,16 @@ Public Class CCheckKey
         End Try
 
         If Not bFound AndAlso vList.Length > 0 Then
-            If Array.IndexOf(vList, m_RemoteKey.ProductKey) >= 0 AndAlso m_RemoteKey.ProductKey <> CHwKey.EnumKeyProducts.None Then
-                oKey = m_RemoteKey
+            m_RemoteKeys.TryGetValue(iIndex, oRemoteKey)
+            If Array.IndexOf(vList, oRemoteKey.ProductKey) >= 0 AndAlso oRemoteKey.ProductKey <> CHwKey.EnumKeyProducts.None Then
+                oKey = oRemoteKey
                 If oKey.Mode = EnumMessage.Normal Then oKey.Mode = m_Mode(oKey)
             End If
             Dim sProduct As String = m_HwKey._ToStr(vList(0))
-            If sProduct <> m_sAsked Then
-                m_sAsked = sProduct
-                m_Remote._Add(sProduct)
+            m_Asked.TryGetValue(iIndex, sAsked)
+            If sProduct <> sAsked Then
+                m_Asked(iIndex) = sProduct
+                m_Remotes(iIndex)._Add(sProduct)
             End If
         End If
 
@@ -240,13 +285,11 @@ Public Class CCheckKey
     Private Sub m_HwKey_evKeyAddedRemoved() Handles m_HwKey._evKeyAddedRemoved
         Threading.ThreadPool.QueueUserWorkItem(Sub(o) m_EvaluateAll())
     End Sub
-    Private Sub m_Remote_evAdded(ByVal sender As Object, ByVal bValue As Boolean, ByVal Value As S_Key, ByVal ValueAux As String) Handles m_Remote._evAdded
-        m_RemoteKey = If(bValue, Value, Nothing)
-        m_EvaluateAll()
-    End Sub
-    Private Sub m_Remote_evChanged(ByVal sender As Object, ByVal Value As S_Key, ByVal ValueAux As String) Handles m_Remote._evChanged
-        m_RemoteKey = Value
-        m_EvaluateAll()
+    Private Sub m_RemoteAnswer(ByVal iIndex As Integer, ByVal Value As S_Key)
+        SyncLock m_Sync
+            m_RemoteKeys(iIndex) = Value
+            m_Evaluate(iIndex)
+        End SyncLock
     End Sub
 
 End Class

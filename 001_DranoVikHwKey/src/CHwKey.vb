@@ -214,33 +214,36 @@ Public Class CHwKey
                Dim Ret As Boolean = False
                Dim J As Integer
                Dim Test As Boolean
-               If _MaxKey = 0 Then
-                    Ret = True
-               Else
-                    For J = 0 To _MaxKey - 1
-                         Test = False
-                         Select Case _Model(J)
-                              Case EnumType.Lic
-                                   With _Data(J)
-                                        If .Products.Length > 0 Then
-                                             Test = True
-                                        End If
-                                   End With
-                              Case Else
-                                   SyncLock _Sync
-                                        If _KeySlots(J)._isOpen Then
-                                             Test = True
-                                        End If
-                                   End SyncLock
-                         End Select
-                         If Test Then
-                              Exit For
-                         End If
-                    Next
-                    If J >= _MaxKey Then
+               ' Under the lock that the worker's teardown takes, so no key is read half gone.
+               SyncLock _Sync
+                    If _MaxKey = 0 Then
                          Ret = True
+                    Else
+                         For J = 0 To _MaxKey - 1
+                              Test = False
+                              Select Case _Model(J)
+                                   Case EnumType.Lic
+                                        With _Data(J)
+                                             If .Products.Length > 0 Then
+                                                  Test = True
+                                             End If
+                                        End With
+                                   Case Else
+                                        SyncLock _Sync
+                                             If _KeySlots(J)._isOpen Then
+                                                  Test = True
+                                             End If
+                                        End SyncLock
+                              End Select
+                              If Test Then
+                                   Exit For
+                              End If
+                         Next
+                         If J >= _MaxKey Then
+                              Ret = True
+                         End If
                     End If
-               End If
+               End SyncLock
 
                Return Not Ret
           End Get
@@ -401,19 +404,19 @@ Public Class CHwKey
           OK = False
           If _KeySlots IsNot Nothing Then
                For J = 0 To _MaxKey - 1
-                         OK = True
-                         KeyData = _Data(J)
-                         Select Case _Model(J)
-                              Case EnumType.Rockey4ND
-                                   Ele._hid = KeyData.HID
-                                   Ele._keyId = String.Empty
+                    OK = True
+                    KeyData = _Data(J)
+                    Select Case _Model(J)
+                         Case EnumType.Rockey4ND
+                              Ele._hid = KeyData.HID
+                              Ele._keyId = String.Empty
 
-                              Case EnumType.Lic
-                                   Ele._hid = -1L
-                                   Ele._keyId = KeyData.KeyID
+                         Case EnumType.Lic
+                              Ele._hid = -1L
+                              Ele._keyId = KeyData.KeyID
 
-                         End Select
-                         Keys.Add(Ele)
+                    End Select
+                    Keys.Add(Ele)
                Next
 
                If OK Then
@@ -956,18 +959,22 @@ Public Class CHwKey
           End Try
 
           Try
-               For I = 0 To _KeySlots.Count - 1
-                    _KeySlots(I)._driver._Close()
-                    _KeySlots(I)._driver = Nothing
-                    _KeySlots(I)._records = Nothing
-                    _KeySlots(I)._records = Nothing
-                    _KeySlots(I)._isOpen = False
-               Next
+               ' The count goes first and the slots go under the lock, so _KeyExist never reads
+               ' a count of keys that are gone.
+               SyncLock _Sync
+                    _State._keyBudget = 0
+                    For I = 0 To _KeySlots.Count - 1
+                         _KeySlots(I)._driver._Close()
+                         _KeySlots(I)._driver = Nothing
+                         _KeySlots(I)._records = Nothing
+                         _KeySlots(I)._records = Nothing
+                         _KeySlots(I)._isOpen = False
+                    Next
 
-               _KeySlots = Nothing
-               _KeySlots = Nothing
-               _KeySlots = New KeySlot() {}
-               _State._keyBudget = 0
+                    _KeySlots = Nothing
+                    _KeySlots = Nothing
+                    _KeySlots = New KeySlot() {}
+               End SyncLock
           Catch ex As Exception
           End Try
      End Sub
@@ -1201,7 +1208,9 @@ Public Class CHwKey
                Next
           End If
 
-          _ToStr = sb.ToString().TrimEnd
+          ' Only the closing separator goes: the last value's character may itself be a tab or
+          ' a space.
+          _ToStr = sb.ToString(0, sb.Length - 1)
           sb.Clear()
           sb = Nothing
 

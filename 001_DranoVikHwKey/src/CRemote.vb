@@ -353,7 +353,7 @@ Public Class CRemote
                         End Try
 
                     End If
-                    If udpSend._IsConnected AndAlso udpSend._IsConnected Then
+                    If udpSend._IsConnected AndAlso udpReceive._IsConnected Then
 
                         ' Connected Pre
                         If bCheckStart Then
@@ -607,7 +607,7 @@ CheckFalse:
         Try
 
             ' Verificar Conexión
-            If udpSend._IsConnected AndAlso udpSend._IsConnected Then
+            If udpSend._IsConnected AndAlso udpReceive._IsConnected Then
 
                 ' Data
                 Me.m_oValues.sProductAdded = sMessage
@@ -936,7 +936,7 @@ CheckFalse:
             If bCheckUpgrade Then
 
                 ' Fecha
-                If oKey.dExpireUpgrade.ToString("yyyy-MM-dd") < sUpgrade _
+                If oKey.dExpireUpgrade.ToString("yyyyMMdd") < sUpgrade _
                 OrElse Not IsNumeric(sUpgrade) Then bReturn = False
 
             End If

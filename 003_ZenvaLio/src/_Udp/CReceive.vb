@@ -96,8 +96,9 @@ Public Class CReceive
             ' which is used to pick the reported local address.
             oLocalIp = New IPEndPoint(IPAddress.Any, iPort)
             stPrivate.oClient = New UdpClient
-            ' ReuseAddress must be set before Bind, or it has no effect on this bind.
-            If bReuseAddress Then stPrivate.oClient.Client.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReuseAddress, 1)
+            ' ReuseAddress must be set before Bind, or it has no effect on this bind. It is set either
+            ' way, since Mono turns it on for every new socket.
+            stPrivate.oClient.Client.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReuseAddress, If(bReuseAddress, 1, 0))
             stPrivate.oClient.Client.Bind(oLocalIp)
             stPrivate.bClientInit = True
             ' Status is set before the host lookup. If the lookup throws, _Disconnect still sees
