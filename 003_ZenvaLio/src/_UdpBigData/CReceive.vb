@@ -387,7 +387,8 @@ Public Class CReceive
 							vReceive.RemoveAt(iIndex)
 							If oReceiveList.Data.Value.StartsWith("ZIP/") Then
 								oReceiveList.Data.vArray = oZip._Decompress(Convert.FromBase64String(oReceiveList.Data.Value.Substring(4)))
-								oReceiveList.Data.Value = oZip._Decompress(oReceiveList.Data.Value.Substring(4))
+								' The text is that of the unzipped bytes, in the encoding _Decompress uses.
+								oReceiveList.Data.Value = Encoding.Default.GetString(oReceiveList.Data.vArray)
 							End If
 							
 							bResult = True
