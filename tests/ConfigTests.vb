@@ -74,6 +74,8 @@ Public Class ConfigTests
         Assert.Equal("v", oCfg._Read("A", "K"))
         Assert.True(oCfg._Write("B", "K", "w"))
         Assert.Contains("<B>", oCfg._FileName)
+        Assert.False(oCfg._Write("C", "not a name", "x"))
+        Assert.Contains("<B>", oCfg._FileName)
         Assert.Equal("w", Open(CConfig.EnumFileType.Xml, oCfg._FileName)._Read("B", "K"))
     End Sub
 
@@ -118,6 +120,7 @@ Public Class ConfigTests
         Threading.Thread.Sleep(1500)
         File.WriteAllText(sFile, "[A]" & vbLf & "k=22" & vbLf)
         Assert.True(WaitFor(Function() iEvents > 0, 5000))
+        Assert.True(oCfg._Write("A", "n", "7"))
         Assert.Equal("22", oCfg._Read("A", "k"))
         oCfg.Dispose()
     End Sub

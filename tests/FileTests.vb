@@ -22,6 +22,7 @@ Public Class FileTests
         Assert.Equal("a.txt", modFile._GetFileName(sFile))
         Assert.Equal("a", modFile._GetFileName(sFile, False))
         Assert.Equal(".txt", modFile._GetExtension(sFile))
+        Assert.Equal("", modFile._GetExtension(sFolder & "v1.2/<yyyyMMdd>"))
         Assert.True(modFolder._IsSame(sFolder, modFile._GetFolder(sFile)))
 
         Assert.True(modFile._WriteBytes(sFolder & "b.bin", {1, 2, 3}))
@@ -44,11 +45,12 @@ Public Class FileTests
     End Sub
 
     <Fact>
-    Public Sub CopyFromAMissingSourceFailsAfterDeletingTheTarget()
+    Public Sub CopyOrMoveFromAMissingSourceFailsAndKeepsTheTarget()
         Dim sFolder = NewFolder()
         File.WriteAllText(sFolder & "target.txt", "old")
         Assert.False(modFile._Copy(sFolder & "missing.txt", sFolder & "target.txt"))
-        Assert.False(File.Exists(sFolder & "target.txt"))
+        Assert.False(modFile._Move(sFolder & "missing.txt", sFolder & "target.txt"))
+        Assert.Equal("old", File.ReadAllText(sFolder & "target.txt"))
     End Sub
 
     <Fact>

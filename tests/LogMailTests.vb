@@ -55,31 +55,33 @@ Public Class LogMailTests
             Dim sSettings = ZenvaLio._Crypt.modCrypt._StrCryptHex(ZenvaLio._Crypt.modCrypt._StrCryptTripleDES("/SMTP:127.0.0.1:" & iPort & " /FC:user /P:secret /SSL:0", "the key"), True)
             File.WriteAllText(sFolder & "settings.dat", sSettings)
             Dim oMail As New CMail With {._MailFrom = "from@example.org", ._MailTo = "to@example.org", ._MailCc = "cc@example.org"}
-            Dim iInit As Integer, bEnd As Boolean, sLog As String = Nothing, vErrors As New List(Of CMail.EnumError)
+            Dim iInit As Integer, iEnd As Integer, sLog As String = Nothing, vErrors As New List(Of CMail.EnumError)
             AddHandler oMail._evInitializationCompleted, Sub() Threading.Interlocked.Increment(iInit)
             AddHandler oMail._evInformation, Sub(ByRef s As Net.Mail.SmtpClient, ByRef m As Net.Mail.MailMessage) s.Credentials = Nothing
             AddHandler oMail._evLog, Sub(m, e) sLog = e
             AddHandler oMail._evError, Sub(t, e) vErrors.Add(t)
-            AddHandler oMail._evStatus, Sub(s) If s = CMail.EnumStatus.End Then bEnd = True
-            Assert.True(WaitFor(Function() iInit = 1, 30000))
+            AddHandler oMail._evStatus, Sub(s) If s = CMail.EnumStatus.End Then Threading.Interlocked.Increment(iEnd)
+            ' Given while the constructor's download of the default settings still runs.
             oMail._Initialization(sFolder & "settings.dat", "the key")
-            Assert.True(WaitFor(Function() iInit = 2, 10000))
-            Assert.Equal("127.0.0.1:" & iPort, oMail._Smtp)
+            Assert.True(WaitFor(Function() iInit >= 1 AndAlso oMail._Smtp = "127.0.0.1:" & iPort, 10000))
 
             Threading.Thread.Sleep(500)
             oMail._Send("Hello subject", "Hello body")
-            Assert.True(WaitFor(Function() bEnd, 15000))
+            ' A second mail waits for the first to be sent.
+            oMail._Send("again", "again")
+            Assert.Equal({CMail.EnumError.Undefined}, vErrors.ToArray())
+            Assert.True(WaitFor(Function() iEnd = 2, 15000))
             Assert.Equal("", sLog)
-            Assert.Empty(vErrors)
+            Assert.Equal({CMail.EnumError.Undefined}, vErrors.ToArray())
             Dim sReceived = File.ReadAllText(Directory.GetFiles(sFolder & "mail", "*", SearchOption.AllDirectories).Single())
             Assert.Contains("Subject: Hello subject", sReceived)
             Assert.Contains("Hello body", sReceived)
 
-            bEnd = False
+            vErrors.Clear()
             oMail._MailTo = ""
             oMail._Send("none", "none")
             Assert.Equal({CMail.EnumError.Missing_To}, vErrors.ToArray())
-            Assert.True(bEnd)
+            Assert.Equal(3, iEnd)
         Finally
             oServer.Kill()
         End Try

@@ -82,6 +82,7 @@ Public Class MiscTests
         Dim sSecret = modCrypt._StrCryptTripleDES("licence text", "key")
         Assert.NotEqual("licence text", sSecret)
         Assert.Equal("licence text", modCrypt._StrDeCryptTripleDES(sSecret, "key").TrimEnd())
+        Assert.Equal("Città", modCrypt._StrDeCryptTripleDES(modCrypt._StrCryptTripleDES("Città", "key"), "key").TrimEnd())
         Assert.Equal("short", modCrypt._StrDeCryptDES(modCrypt._StrCryptDES("short", "k8"), "k8"))
         Assert.Equal("ä&1", modCrypt._StrDeCryptHex(modCrypt._StrCryptHex("ä&1", True), True))
         Assert.Equal({"A", "Z", "AA", "AB", "ZZ", "AAA"}, {0L, 25L, 26L, 27L, 701L, 702L}.Select(Function(n) modCrypt._NumberCryptExcel(n)).ToArray())

@@ -92,19 +92,22 @@ Public Class UdpTests
                 oSend._Send(sText, "", True),
                 oSend._Send(sGreek),
                 oSend._Send(vBytes),
-                oSend._Send(vBytes, "", True)}
-            Assert.True(WaitFor(Function() vEnded.Count = 5 AndAlso vReceived.Count >= 5, 15000))
+                oSend._Send(vBytes, "", True),
+                oSend._Send("tagged", "job 7", False)}
+            Assert.True(WaitFor(Function() vEnded.Count = 6 AndAlso vReceived.Count >= 6, 15000))
             Threading.Thread.Sleep(300)
             Assert.Equal(vIDs, vEnded.ToList())
+            Assert.Equal("job 7", vIDs(5).TrimEnd())
             Assert.Equal({sText, sText, sGreek}, vReceived.Take(3).ToArray())
-            Assert.Equal({vBytes, vBytes}, vArrays.Skip(3).ToArray())
+            Assert.Equal({vBytes, vBytes}, vArrays.Skip(3).Take(2).ToArray())
+            Assert.Equal("tagged", vReceived.ElementAt(5))
 
             ' A plain message shorter than a header, though it starts with the header's letters.
             oSend._Send_Async("BDH short")
             oSend._Send_Async(Text.Encoding.UTF8.GetBytes("async bytes"))
-            Assert.True(WaitFor(Function() vReceived.Count = 7, 3000))
+            Assert.True(WaitFor(Function() vReceived.Count = 8, 3000))
             Threading.Thread.Sleep(500)
-            Assert.Equal({"BDH short", "async bytes"}, vReceived.Skip(5).ToArray())
+            Assert.Equal({"BDH short", "async bytes"}, vReceived.Skip(6).ToArray())
             Assert.Empty(vErrors)
         Finally
             oSend._Disconnect()

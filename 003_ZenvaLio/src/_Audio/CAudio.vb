@@ -716,6 +716,8 @@ Public Class CAudio
                         Else
                             lChunkSize = BitConverter.ToUInt32(_GetBytes(arData, lPosition + 4, 4), 0)
                             lPosition += 4
+                            ' An odd-sized chunk is followed by one pad byte.
+                            lChunkSize += lChunkSize And 1
                             Skipped += 8 + lChunkSize
                             lPosition += 4 + lChunkSize
                         End If
@@ -730,7 +732,8 @@ Public Class CAudio
                             ReDim Preserve arData(28 + lPosition - 1)
                             lRead = fsStream.Read(arData, CInt(arData.Length - lChunkSize), CInt(lChunkSize))
                         End If
-                    Loop
+                        ' A file that ends before its closing chunk ends the walk.
+                    Loop While lPosition < fsStream.Length
                 End If
             Catch ex As Exception
             Finally

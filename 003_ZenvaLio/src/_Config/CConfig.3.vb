@@ -99,11 +99,11 @@ Namespace _Config
 
         If Me.oFile Is Nothing Then Return
         Try
-          ' Empty names, names starting ".\" and names with a drive letter ("C:\…") count as
-          ' files. Anything else sets IsFile False. XmlConfigFile then reads the name as XML text,
+          ' Empty names, names starting ".\" or "\\" and names with a drive letter ("C:\…") count
+          ' as files. Anything else sets IsFile False. XmlConfigFile then reads the name as XML text,
           ' and LoadIfRequested and SaveIfDirty skip their existence checks. A name shorter than
           ' three characters makes Substring throw, and the catch treats it as a file.
-          If String.IsNullOrEmpty(value) OrElse value.StartsWith((".\")) OrElse (value.Substring(1, 2) = ":\") = True Then
+          If String.IsNullOrEmpty(value) OrElse value.StartsWith((".\")) OrElse value.StartsWith("\\") OrElse (value.Substring(1, 2) = ":\") = True Then
             Me.oFile.IsFile = True
           Else
             Me.oFile.IsFile = False
@@ -349,6 +349,7 @@ Namespace _Config
       Dim deleted As Boolean
 
       If String.IsNullOrEmpty(Header) = False AndAlso String.IsNullOrEmpty(Detail) = False Then
+        Me.LoadIfRequested()
         Me.SelectHeader(Header)
         Me.SelectDetail(Detail)
 
@@ -374,6 +375,7 @@ Namespace _Config
       Dim deleted As Boolean
 
       If String.IsNullOrEmpty(Header) = False Then
+        Me.LoadIfRequested()
         Me.SelectHeader(Header)
 
         If Me.state.Selection.HeaderPos.Index > -1 Then
@@ -681,6 +683,7 @@ Namespace _Config
       If String.IsNullOrEmpty(Header) = False Then
         If String.IsNullOrEmpty(Detail) = False Then
           If String.IsNullOrEmpty(Value) = False Then
+            Me.LoadIfRequested()
             Me.SelectHeader(Header)
             Me.SelectDetail(Detail)
 
@@ -883,8 +886,8 @@ Namespace _Config
         Try
           Me.ReadSchema(source, columns)
 
-          If modFile._ReadText(source, text) Then
-            lines = Split(text, Environment.NewLine)
+          If modFile._ReadText(source, text, textEncoding) Then
+            lines = Split(text.Replace(vbCrLf, vbLf), vbLf)
             text = String.Empty
             rowNumber = 0
 
@@ -1111,6 +1114,11 @@ Namespace _Config
                       key = reader.Name
                       inValue = True
                     End If
+                    ' A self-closing key gives no EndElement, so its level is undone here.
+                    If reader.IsEmptyElement AndAlso depth = 1 Then
+                      inValue = False
+                      depth -= 1
+                    End If
 
                   ' Only text directly inside a depth 1 element is read; deeper elements only move
                   ' depth. Whitespace arrives as other node types and never reaches this branch.
@@ -1200,9 +1208,9 @@ Namespace _Config
                 fileWriter.Indentation = 3
                 fileWriter.WriteStartDocument()
 
-                ' A wrapper is written for two or more sections, or when the loaded file had one.
-                ' A single section without one becomes the document element itself.
-                If headers.Count > 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then
+                ' A wrapper is written unless there is exactly one section and the loaded file had
+                ' none: that single section becomes the document element itself.
+                If headers.Count <> 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then
                   fileWriter.WriteStartElement(Me.layout.Root.RootName)
                 End If
                 For headerIndex = 0 To headers.Count - 1
@@ -1215,7 +1223,7 @@ Namespace _Config
                   End If
                 Next
 
-                If headers.Count > 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then
+                If headers.Count <> 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then
                   fileWriter.WriteEndElement()
                 End If
                 fileWriter.WriteEndDocument()
@@ -1229,7 +1237,7 @@ Namespace _Config
 
                 textWriter.WriteStartDocument()
 
-                If headers.Count > 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then textWriter.WriteStartElement(Me.layout.Root.RootName)
+                If headers.Count <> 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then textWriter.WriteStartElement(Me.layout.Root.RootName)
                 For headerIndex = 0 To headers.Count - 1
                   If String.IsNullOrEmpty(headers(headerIndex).Name) = False Then
                     textWriter.WriteStartElement(headers(headerIndex).Name)
@@ -1240,7 +1248,7 @@ Namespace _Config
                   End If
                 Next
 
-                If headers.Count > 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then textWriter.WriteEndElement()
+                If headers.Count <> 1 OrElse Me.layout.Root.Kind = XmlRootKind.SingleRoot Then textWriter.WriteEndElement()
                 textWriter.WriteEndDocument()
 
                 textWriter.Flush()
@@ -1251,6 +1259,7 @@ Namespace _Config
               attempt = tries
             Catch ex As Exception
               _Exception = ex
+              If fileWriter IsNot Nothing Then fileWriter.Close()
             End Try
             fileWriter = Nothing : textWriter = Nothing
 
@@ -1539,10 +1548,8 @@ Namespace _Config
         Dim lines As String() = {}
 
         Try
-          If modFile._ReadText(source, text) Then
-            ' Lines are split on Environment.NewLine only, so a lone line feed is not a line
-            ' break.
-            lines = Split(text, Environment.NewLine)
+          If modFile._ReadText(source, text, textEncoding) Then
+            lines = Split(text.Replace(vbCrLf, vbLf), vbLf)
             text = String.Empty
 
             For lineIndex = 0 To lines.Length - 1

@@ -122,9 +122,9 @@ Partial Public Class CConfig : Implements IDisposable
 
                 _Schema_Load(Filename, vColumnSchema)
 
-                If _File._ReadText(Filename, sData) Then
+                If _File._ReadText(Filename, sData, oEncoding) Then
 
-                    vData = Split(sData, Environment.NewLine)
+                    vData = Split(sData.Replace(vbCrLf, vbLf), vbLf)
 
                     sData = ""
 
@@ -159,6 +159,8 @@ Partial Public Class CConfig : Implements IDisposable
 
                 End If
             Catch ex As Exception
+                ' Rows cut short by an error are no full load.
+                bLoad = False
             End Try
 
             vColumn = Nothing

@@ -158,6 +158,7 @@ Partial Public Class CConfig : Implements IDisposable
 
         'REM Supaya seluruh data yang ada di dalam file C.COnfig dengan seluruh nilai detail = detail item, bisa di hapus
 
+        _Execute_LoadFile()
         _SetHeaderArrayIndex(Header)
         _SetDetailArrayIndex(Detail)
 
@@ -188,6 +189,7 @@ Partial Public Class CConfig : Implements IDisposable
 
         If String.IsNullOrEmpty(Header) Then Return bDelete
 
+        _Execute_LoadFile()
         _SetHeaderArrayIndex(Header)
 
         If stPrivate.oFileInfo.HeaderPosition.Index <= -1 Then Return bDelete
@@ -577,6 +579,8 @@ exit_sub: vValue = vValueList.ToArray
 
         If String.IsNullOrEmpty(Header) Then GoTo exit_sub
         If String.IsNullOrEmpty(Detail) Then GoTo exit_sub
+
+        _Execute_LoadFile()
 
         'REM Supaya seluruh data yang ada di dalam file C.COnfig dengan seluruh nilai detail = detail item, bisa di hapus
         If String.IsNullOrEmpty(Value) Then

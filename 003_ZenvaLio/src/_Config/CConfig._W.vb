@@ -43,9 +43,9 @@ Partial Public Class CConfig : Implements IDisposable
 
             Try
 
-                If _File._ReadText(Filename, sData) Then
+                If _File._ReadText(Filename, sData, oEncoding) Then
 
-                    vData = Split(sData, Environment.NewLine)
+                    vData = Split(sData.Replace(vbCrLf, vbLf), vbLf)
 
                     sData = ""
 

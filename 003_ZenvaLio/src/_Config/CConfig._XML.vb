@@ -338,6 +338,7 @@ exit_sub:
 
                 Catch ex As Exception
                     _Error._Exception = ex
+                    If xWrite IsNot Nothing Then xWrite.Close()
 
                 End Try
 
@@ -381,10 +382,10 @@ exit_sub:
 
                 Else
 
-                    ' In memory mode the caller's string is replaced by the written XML.
-                    ' CConfig._Save passes stPrivate.Filename, so the stored text becomes the
-                    ' saved XML.
-                    Filename = oData.ToString
+                    ' In memory mode a successful save replaces the caller's string by the
+                    ' written XML. CConfig._Save passes stPrivate.Filename, so the stored text
+                    ' becomes the saved XML.
+                    If bSave Then Filename = oData.ToString
                     Try
 
                         If Not oStringWriter Is Nothing Then

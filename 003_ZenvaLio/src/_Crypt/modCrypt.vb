@@ -81,7 +81,7 @@ Public Module modCrypt
         Dim bMD5Hash() As Byte
 
         Try
-            bToCrypt = Encoding.ASCII.GetBytes(Value)
+            bToCrypt = Encoding.UTF8.GetBytes(Value)
             bMD5Hash = sMD5.ComputeHash(Encoding.ASCII.GetBytes(Key))
             sProvider.Key = bMD5Hash
             sProvider.Mode = Security.Cryptography.CipherMode.ECB
@@ -130,7 +130,7 @@ Public Module modCrypt
             sProvider.Mode = Security.Cryptography.CipherMode.ECB
             sCrypto = sProvider.CreateDecryptor
             bToCryptCrypted = sCrypto.TransformFinalBlock(bToCrypt, 0, bToCrypt.Length)
-            vRet = Encoding.ASCII.GetString(bToCryptCrypted)
+            vRet = Encoding.UTF8.GetString(bToCryptCrypted)
         Catch ex As Exception
         End Try
         sRet = vRet
@@ -454,7 +454,7 @@ Public Module modCrypt
         Dim bKey() As Byte
 
         Try
-            bToCrypt = Encoding.ASCII.GetBytes(Value)
+            bToCrypt = Encoding.UTF8.GetBytes(Value)
             Key = Key.PadRight(8, "X"c).Substring(0, 8)
             bKey = Encoding.ASCII.GetBytes(Key)
             sProvider.Key = bKey
@@ -498,7 +498,7 @@ Public Module modCrypt
             sProvider.Mode = Security.Cryptography.CipherMode.ECB
             sCrypto = sProvider.CreateDecryptor
             bToCryptCrypted = sCrypto.TransformFinalBlock(bToCrypt, 0, bToCrypt.Length)
-            vRet = Encoding.ASCII.GetString(bToCryptCrypted)
+            vRet = Encoding.UTF8.GetString(bToCryptCrypted)
         Catch ex As Exception
         End Try
         sRet = vRet

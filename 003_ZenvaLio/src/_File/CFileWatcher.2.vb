@@ -209,6 +209,9 @@ Public Class CFileWatcher
 									Me.mud_FileSystemWatcher.bFolderIsCreated = True
 								Case EnumMode.Timer
 									Me.mud_FileSystemWatcher.typMyFileEvent.Cache_ID = False
+									' Only the new name is watched: the entries of the one before go.
+									Me.mlstNew.Clear()
+									Me.mlstChanged.Clear()
 
 									' A name containing ? or * is handled as a set of files,
 									' re-listed on every poll.

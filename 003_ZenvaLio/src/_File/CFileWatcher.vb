@@ -97,39 +97,41 @@ Public Class CFileWatcher : Implements IDisposable
                                     ' flag only asks it to start.
                                     stPrivate.bForceStartWatch = True
                                 Case EnumMode.Timer
-                                    stPrivate.Change.bNotify = False
-                                    ' Only the new name is watched: the entries of the one before go.
-                                    vFileData.Clear()
-                                    vFileType.Clear()
-                                    ' With a wildcard, the files that match now become the
-                                    ' baseline, and later scans re-list the pattern.
-                                    If stPrivate.Filename.IndexOfAny(New Char() {"?"c, "*"c}) >= 0 Then
-                                        stPrivate.bMultiFile = True
-                                        _List(stPrivate.Filename, sList, 0)
+                                    SyncLock vFileData
+                                        stPrivate.Change.bNotify = False
+                                        ' Only the new name is watched: the entries of the one before go.
+                                        vFileData.Clear()
+                                        vFileType.Clear()
+                                        ' With a wildcard, the files that match now become the
+                                        ' baseline, and later scans re-list the pattern.
+                                        If stPrivate.Filename.IndexOfAny(New Char() {"?"c, "*"c}) >= 0 Then
+                                            stPrivate.bMultiFile = True
+                                            _List(stPrivate.Filename, sList, 0)
 
-                                        For iCnt = 0 To sList.Length - 1
-                                            vFileData.Add(New CFileData())
-                                            vFileData(vFileData.Count - 1).Filename = sList(iCnt)
-                                        Next
-                                    Else
-                                        stPrivate.bMultiFile = False
+                                            For iCnt = 0 To sList.Length - 1
+                                                vFileData.Add(New CFileData())
+                                                vFileData(vFileData.Count - 1).Filename = sList(iCnt)
+                                            Next
+                                        Else
+                                            stPrivate.bMultiFile = False
 
-                                        ' A single name that does not exist yet is reported Created
-                                        ' once it appears, as a wildcard's new file is.
-                                        If modFile._Exist(stPrivate.Filename) Then
-                                            vFileData.Add(New CFileData())
-                                            vFileData(vFileData.Count - 1).Filename = stPrivate.Filename
+                                            ' A single name that does not exist yet is reported Created
+                                            ' once it appears, as a wildcard's new file is.
+                                            If modFile._Exist(stPrivate.Filename) Then
+                                                vFileData.Add(New CFileData())
+                                                vFileData(vFileData.Count - 1).Filename = stPrivate.Filename
+                                            End If
                                         End If
-                                    End If
 
-                                    ' Every file found at start is marked Created, so the first
-                                    ' polling pass reports all existing files as Created.
-                                    For iCnt = 0 To vFileData.Count - 1
-                                        vFileType.Add(System.IO.WatcherChangeTypes.Created)
-                                        With vFileData(iCnt)
-                                            _DateTime_Size(.Filename, .Size, .DateTime)
-                                        End With
-                                    Next
+                                        ' Every file found at start is marked Created, so the first
+                                        ' polling pass reports all existing files as Created.
+                                        For iCnt = 0 To vFileData.Count - 1
+                                            vFileType.Add(System.IO.WatcherChangeTypes.Created)
+                                            With vFileData(iCnt)
+                                                _DateTime_Size(.Filename, .Size, .DateTime)
+                                            End With
+                                        Next
+                                    End SyncLock
                             End Select
                         Catch ex As Exception
 
@@ -453,71 +455,73 @@ Public Class CFileWatcher : Implements IDisposable
                                 Dim iData As Long = 0L
                                 Dim sDateTime As String = ""
 
-                                Try
-                                    vCheckFileData.Clear()
+                                SyncLock vFileData
+                                    Try
+                                        vCheckFileData.Clear()
 
-                                    If stPrivate.bMultiFile Then
-                                        Dim sList() As String = {}
-                                        _List(stPrivate.Filename, sList, 0)
-                                        For iCnt = 0 To sList.Length - 1
+                                        If stPrivate.bMultiFile Then
+                                            Dim sList() As String = {}
+                                            _List(stPrivate.Filename, sList, 0)
+                                            For iCnt = 0 To sList.Length - 1
+                                                vCheckFileData.Add(New CFileData())
+                                                vCheckFileData(vCheckFileData.Count - 1).Filename = sList(iCnt)
+                                            Next
+                                        ElseIf modFile._Exist(stPrivate.Filename, _TimeoutCheckFile) Then
                                             vCheckFileData.Add(New CFileData())
-                                            vCheckFileData(vCheckFileData.Count - 1).Filename = sList(iCnt)
-                                        Next
-                                    ElseIf modFile._Exist(stPrivate.Filename, _TimeoutCheckFile) Then
-                                        vCheckFileData.Add(New CFileData())
-                                        vCheckFileData(vCheckFileData.Count - 1).Filename = stPrivate.Filename
-                                    End If
-
-                                    For iCnt = 0 To vCheckFileData.Count - 1
-                                        _DateTime_Size(vCheckFileData(iCnt).Filename, iData, sDateTime, _TimeoutCheckFile)
-
-                                        bData = True
-                                        ' Zero size with an empty timestamp is treated as no data.
-                                        ' The entry keeps Size 0 and no timestamp.
-                                        If iData = 0L AndAlso String.IsNullOrEmpty(sDateTime) Then
-                                            bData = False
+                                            vCheckFileData(vCheckFileData.Count - 1).Filename = stPrivate.Filename
                                         End If
 
-                                        If bData Then
-                                            vCheckFileData(iCnt).Size = iData
-                                            vCheckFileData(iCnt).DateTime = sDateTime
-                                        End If
-                                    Next
+                                        For iCnt = 0 To vCheckFileData.Count - 1
+                                            _DateTime_Size(vCheckFileData(iCnt).Filename, iData, sDateTime, _TimeoutCheckFile)
 
-                                    ' Walk backwards so RemoveAt doesn't skip entries. Removing
-                                    ' from both lists keeps them aligned.
-                                    For iCnt = vFileData.Count - 1 To 0 Step -1 'Check deleted files
-                                        If vCheckFileData.FindIndex(Function(x) x.Filename.Equals(vFileData(iCnt).Filename, StringComparison.OrdinalIgnoreCase)) < 0 Then
-                                            vFileMissing.Add(vFileData(iCnt).Filename)
-                                            vFileData.RemoveAt(iCnt)
-                                            vFileType.RemoveAt(iCnt)
-                                        End If
-                                    Next
-
-                                    For iCnt = 0 To vCheckFileData.Count - 1
-                                        Dim iFind As Integer = vFileData.FindIndex(Function(x) x.Filename.Equals(vCheckFileData(iCnt).Filename, StringComparison.OrdinalIgnoreCase))
-                                        If iFind >= 0 Then
-                                            ' An entry still pending Created is overwritten with
-                                            ' Changed if it changes again before the notice.
-                                            If vCheckFileData(iCnt).Size <> vFileData(iFind).Size OrElse String.Compare(vCheckFileData(iCnt).DateTime, vFileData(iFind).DateTime, StringComparison.OrdinalIgnoreCase) <> 0 Then
-                                                vFileType(iFind) = System.IO.WatcherChangeTypes.Changed
-
-                                                vFileData(iFind).Size = vCheckFileData(iCnt).Size
-                                                vFileData(iFind).DateTime = vCheckFileData(iCnt).DateTime
+                                            bData = True
+                                            ' Zero size with an empty timestamp is treated as no data.
+                                            ' The entry keeps Size 0 and no timestamp.
+                                            If iData = 0L AndAlso String.IsNullOrEmpty(sDateTime) Then
+                                                bData = False
                                             End If
-                                        Else
-                                            vFileData.Add(New CFileData())
-                                            With vFileData(vFileData.Count - 1)
-                                                .Filename = vCheckFileData(iCnt).Filename
-                                                .Size = vCheckFileData(iCnt).Size
-                                                .DateTime = vCheckFileData(iCnt).DateTime
-                                            End With
-                                            vFileType.Add(WatcherChangeTypes.Created)
-                                        End If
-                                    Next
-                                Catch ex As Exception
 
-                                End Try
+                                            If bData Then
+                                                vCheckFileData(iCnt).Size = iData
+                                                vCheckFileData(iCnt).DateTime = sDateTime
+                                            End If
+                                        Next
+
+                                        ' Walk backwards so RemoveAt doesn't skip entries. Removing
+                                        ' from both lists keeps them aligned.
+                                        For iCnt = vFileData.Count - 1 To 0 Step -1 'Check deleted files
+                                            If vCheckFileData.FindIndex(Function(x) x.Filename.Equals(vFileData(iCnt).Filename, StringComparison.OrdinalIgnoreCase)) < 0 Then
+                                                vFileMissing.Add(vFileData(iCnt).Filename)
+                                                vFileData.RemoveAt(iCnt)
+                                                vFileType.RemoveAt(iCnt)
+                                            End If
+                                        Next
+
+                                        For iCnt = 0 To vCheckFileData.Count - 1
+                                            Dim iFind As Integer = vFileData.FindIndex(Function(x) x.Filename.Equals(vCheckFileData(iCnt).Filename, StringComparison.OrdinalIgnoreCase))
+                                            If iFind >= 0 Then
+                                                ' An entry still pending Created is overwritten with
+                                                ' Changed if it changes again before the notice.
+                                                If vCheckFileData(iCnt).Size <> vFileData(iFind).Size OrElse String.Compare(vCheckFileData(iCnt).DateTime, vFileData(iFind).DateTime, StringComparison.OrdinalIgnoreCase) <> 0 Then
+                                                    vFileType(iFind) = System.IO.WatcherChangeTypes.Changed
+
+                                                    vFileData(iFind).Size = vCheckFileData(iCnt).Size
+                                                    vFileData(iFind).DateTime = vCheckFileData(iCnt).DateTime
+                                                End If
+                                            Else
+                                                vFileData.Add(New CFileData())
+                                                With vFileData(vFileData.Count - 1)
+                                                    .Filename = vCheckFileData(iCnt).Filename
+                                                    .Size = vCheckFileData(iCnt).Size
+                                                    .DateTime = vCheckFileData(iCnt).DateTime
+                                                End With
+                                                vFileType.Add(WatcherChangeTypes.Created)
+                                            End If
+                                        Next
+                                    Catch ex As Exception
+
+                                    End Try
+                                End SyncLock
 
                                 ' The interval is counted from the end of the scan, so a slow scan
                                 ' pushes the next one back.

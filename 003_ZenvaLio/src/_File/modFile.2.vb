@@ -231,13 +231,13 @@ Namespace _File
 
             If String.IsNullOrEmpty(File) = False Then
                 Try
-                    ' When the path has a separator, everything from the last dot is returned, dot
-                    ' included. For example, "C:\x\a.txt" gives ".txt".
+                    ' When the path has a separator, everything from the last dot of the file name is
+                    ' returned, dot included. For example, "C:\x\a.txt" gives ".txt".
                     If (File.IndexOf("\") >= 0) OrElse (File.IndexOf("/") >= 0) Then
                         'Win Version ignores Dots in Path
                         Dim iPos As Integer = File.LastIndexOf(".")
 
-                        If iPos >= 0 Then
+                        If iPos > File.LastIndexOfAny(New Char() {"\"c, "/"c}) Then
                             Dim sRight As String = File.Substring(iPos)
 
                             _GetExtension = sRight
@@ -330,12 +330,10 @@ Namespace _File
         Public Function _Move(ByVal Source As String, ByVal Target As String, ByVal TimeOut As Long) As Boolean
             _Move = False
 
-            ' MoveFile does not overwrite, so an existing target is removed first. This runs even
-            ' when the source turns out to be missing; that case returns False with _Exception
-            ' left as it was.
-            Call _Delete(Target, TimeOut)
-
+            ' MoveFile does not overwrite, so an existing target is removed first, once the source
+            ' is found. A missing source returns False with _Exception left as it was.
             If _Exist(Source, TimeOut) = True Then
+                Call _Delete(Target, TimeOut)
                 _Exception = Nothing
                 Try
                     Call My.Computer.FileSystem.MoveFile(Source, Target)
@@ -889,11 +887,10 @@ Namespace _File
             If String.Compare(Source, Target, True) <> 0 Then
                 _Copy = False
 
-                ' The target is deleted before the source is checked, so a missing source still
-                ' removes an existing target and returns False.
-                Call _Delete(Target, 1500)
-
+                ' The target is deleted once the source is found, so a missing source leaves an
+                ' existing target and returns False.
                 If _Exist(Source, 1500) = True Then
+                    Call _Delete(Target, 1500)
                     _Exception = Nothing
 
                     Try

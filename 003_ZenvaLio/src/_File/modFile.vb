@@ -346,7 +346,7 @@ Public Module modFile
                     iPos = File.LastIndexOf(".")
 
                     'ドットの発見の場合
-                    If iPos >= 0 Then
+                    If iPos > File.LastIndexOfAny(New Char() {"\"c, "/"c}) Then
                         Extension = File.Substring(iPos)
                     End If
                 Else
@@ -492,15 +492,14 @@ Public Module modFile
     ''' <param name="TimeOut">タイムアウト[msec]</param>
     ''' <returns>成功</returns>
     Public Function _Move(ByVal Source As String, ByVal Target As String, ByVal TimeOut As Long) As Boolean
-        ' The target is deleted before the source is checked, so a missing source still removes
-        ' the target and returns False.
+        ' The target is deleted once the source is found, so a missing source leaves the target
+        ' and returns False.
         _Move = False
-
-        '先の削除
-        Call _Delete(Target, TimeOut)
 
         'ファイルの存在
         If _Exist(Source, TimeOut) Then
+            '先の削除
+            Call _Delete(Target, TimeOut)
             'エラーリセット
             ZenvaLio._Error.modError._Exception = Nothing
             'Catch errors here
@@ -789,7 +788,7 @@ Public Module modFile
         Dim sDateTime As String
 
         'サイズと日付時刻
-        If _Exist(File) Then
+        If _Exist(File, TimeOut) Then
             Size = _Execute_Size(File, TimeOut)
             sDateTime = _Execute_DateTime(File, Type, dDateTime, TimeOut)
         Else
@@ -1484,19 +1483,17 @@ Public Module modFile
             'Assume result
             _Copy = False
 
-            '先の削除
-            Call _Delete(Target, TimeoutDefault)
-
             'ファイルの存在
             If _Exist(Source, TimeoutDefault) Then
+                '先の削除
+                Call _Delete(Target, TimeoutDefault)
                 'エラーリセット
                 ZenvaLio._Error.modError._Exception = Nothing
                 'Catch errors here
                 Try
                     'Copy
                     Microsoft.VisualBasic.FileIO.FileSystem.CopyFile(Source, Target, showUI, onUserCancel)
-                    ' When the source is missing, False is returned and the target has already
-                    ' been deleted above.
+                    ' When the source is missing, False is returned and the target is left.
                     _Copy = True
                 Catch ex As Exception
                     'エラー発生

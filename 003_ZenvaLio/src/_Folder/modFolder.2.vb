@@ -485,8 +485,8 @@ Namespace _Folder
                     vvThread.Start()
 
                     If vvThread.Join(TimeOut) = False Then
-                        ' Timeout
-                        slAllFiles.Clear()
+                        ' Timeout: the worker may still add to the old list while it stops
+                        slAllFiles = New List(Of String)
                         vvThread.Abort()
                     End If
                     vvThread = Nothing
@@ -556,8 +556,8 @@ Namespace _Folder
                     vvThread.Start()
 
                     If vvThread.Join(TimeOut) = False Then
-                        ' Timeout
-                        slAllFiles.Clear()
+                        ' Timeout: the worker may still add to the old list while it stops
+                        slAllFiles = New List(Of String)
                         vvThread.Abort()
                     End If
                     vvThread = Nothing

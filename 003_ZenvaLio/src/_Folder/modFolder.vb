@@ -527,7 +527,8 @@ Public Module modFolder
                 'Waiting for results
                 bOk = _Thread.Join(CInt(TimeOut))
                 If Not (bOk) Then
-                    oList.Clear()
+                    ' The worker may still add to the old list while it stops.
+                    oList = New List(Of String)
                     _Thread.Abort()
                 End If
                 _Thread = Nothing

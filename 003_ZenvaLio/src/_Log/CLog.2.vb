@@ -307,10 +307,12 @@ Public Class CLog
                     ' 499 are removed. Entry 499 keeps its time, its text is replaced by a note
                     ' with the count and folder, and it goes back in at the head, leaving 502.
                     If .Items.Count > 1000 Then
-                        istCacheWrite = .Items(499)
-                        istCacheWrite.Text = "삭제 : " & .Items.Count & " / <" & .Folder & "> 폴더 없음"
-                        .Items.RemoveRange(0, 500)
-                        .Items.Insert(0, istCacheWrite)
+                        SyncLock .Items
+                            istCacheWrite = .Items(499)
+                            istCacheWrite.Text = "삭제 : " & .Items.Count & " / <" & .Folder & "> 폴더 없음"
+                            .Items.RemoveRange(0, 500)
+                            .Items.Insert(0, istCacheWrite)
+                        End SyncLock
                     End If
 
 
@@ -323,8 +325,10 @@ Public Class CLog
                 Try
                     ' Entries are moved to a local list and the shared list is emptied, so _Write
                     ' can keep adding while this batch is written.
-                    alsCopy.AddRange(.Items)
-                    .Items.Clear()
+                    SyncLock .Items
+                        alsCopy.AddRange(.Items)
+                        .Items.Clear()
+                    End SyncLock
                     .Changed = False
                 Catch ex As Exception
                     alsCopy.Clear()
@@ -483,7 +487,9 @@ Public Class CLog
         istCache.Text = stbMsg.ToString()
 
         Try
-            Me._Parameter.Items.Add(istCache)
+            SyncLock Me._Parameter.Items
+                Me._Parameter.Items.Add(istCache)
+            End SyncLock
         Catch ex As Exception
         End Try
 
@@ -512,24 +518,29 @@ Public Class CLog
         Dim dateDelete As DateTime = Nothing
         Dim dateCurrent As DateTime = Nothing
         Dim stbFilename As New System.Text.StringBuilder
+        Dim vFiles() As String = Nothing
 
         dateCurrent = DateTime.Now
 
         ' Cleanup is off when _MaxDay is zero or negative.
         If Me._MaxDay > 0 Then
             Try
-                '년폴더 삭제
+                '년폴더 삭제, when that whole year lies before the cutoff's year
                 For intLoop = 2 To 1 Step -1
                     dateDelete = dateCurrent.AddYears(0 - intLoop)
 
-                    stbFilename.Clear()
-                    stbFilename.AppendFormat("{0}/{1}_yyyyMMdd_HH{2}" _
-                                            , Me._FilePrefix _
-                                            , Me.idx_Foldername(dateDelete) _
-                                            , Me._FileSuffix)
+                    If dateDelete.Year < dateCurrent.AddDays(0 - Me._MaxDay).Year Then
+                        stbFilename.Clear()
+                        stbFilename.AppendFormat("{0}{1}_*{2}" _
+                                                , Me.idx_Foldername(dateDelete) _
+                                                , Me._FilePrefix _
+                                                , Me._FileSuffix)
 
-
-                    _File.modFile._Delete(stbFilename.ToString())
+                        _File.modFile._List(stbFilename.ToString(), vFiles)
+                        For Each sFile As String In vFiles
+                            _File.modFile._Delete(sFile)
+                        Next
+                    End If
 
                     dateDelete = DateTime.MinValue
                 Next
@@ -545,7 +556,7 @@ Public Class CLog
                 strFolder = String.Empty
                 strFolder = Nothing
 
-                strFolder = Me.idx_Foldername(dateCurrent) & dateCurrent.Year.ToString("00")
+                strFolder = Me.idx_Foldername(dateCurrent) & Me._FilePrefix & "_" & dateCurrent.Year.ToString("00")
 
                 ' Covers months 1 to Month-1 of the cutoff year. For a March cutoff that is months
                 ' 1 and 2, and for January none.
@@ -554,15 +565,18 @@ Public Class CLog
                 For intLoop = 1 To intYear Step 1
                     stbFilename.Clear()
 
-                    stbFilename.AppendFormat("{0}/{1}_{2}_HH{3}", Me._FilePrefix, strFolder, intLoop.ToString("00"), Me._FileSuffix)
-                    _File.modFile._Delete(stbFilename.ToString())
+                    stbFilename.AppendFormat("{0}{1}*{2}", strFolder, intLoop.ToString("00"), Me._FileSuffix)
+                    _File.modFile._List(stbFilename.ToString(), vFiles)
+                    For Each sFile As String In vFiles
+                        _File.modFile._Delete(sFile)
+                    Next
                 Next
 
                 '일폴더 삭제
                 strFilename = String.Empty
                 strFilename = Nothing
 
-                strFilename = Me.idx_Foldername(dateCurrent) & dateCurrent.Year.ToString("00") & dateCurrent.Month.ToString("00")
+                strFilename = Me.idx_Foldername(dateCurrent) & Me._FilePrefix & "_" & dateCurrent.Year.ToString("00") & dateCurrent.Month.ToString("00")
 
                 ' Covers days 1 to Day-1 of the cutoff month. For a cutoff on the 5th that is days
                 ' 1 to 4.
@@ -571,8 +585,11 @@ Public Class CLog
                 For intLoop = 1 To intMonth Step 1
                     stbFilename.Clear()
 
-                    stbFilename.AppendFormat("{0}{1}_{2}{3}", Me._FilePrefix, strFilename, intLoop.ToString("00"), Me._FileSuffix)
-                    _File.modFile._Delete(stbFilename.ToString())
+                    stbFilename.AppendFormat("{0}{1}_*{2}", strFilename, intLoop.ToString("00"), Me._FileSuffix)
+                    _File.modFile._List(stbFilename.ToString(), vFiles)
+                    For Each sFile As String In vFiles
+                        _File.modFile._Delete(sFile)
+                    Next
                 Next
 
             Catch ex As Exception

@@ -188,8 +188,10 @@ Public Class CLog
                     bIgnoreMsg = False
                     bDateChange = False
                     Try
-                        lstMsg.AddRange(stPrivate.oMsg)
-                        stPrivate.oMsg.Clear()
+                        SyncLock stPrivate.oMsg
+                            lstMsg.AddRange(stPrivate.oMsg)
+                            stPrivate.oMsg.Clear()
+                        End SyncLock
                         stPrivate.bQueueFull = False
                     Catch ex As Exception
                         ' If moving the queue fails, the partial batch is discarded rather than
@@ -262,10 +264,12 @@ Public Class CLog
                     ' the timestamp of the last removed message, so it still sorts first. For
                     ' example, 1200 queued leaves 700 plus the notice, 701 in all.
                     If stPrivate.oMsg.Count > 1000 Then
-                        oMsg = stPrivate.oMsg(499)
-                        oMsg.sValue = "..... Removed 500 messages from queue (" & stPrivate.oMsg.Count & " messages) : Folder " & stPrivate.WriteToPath & " not exist ......"
-                        stPrivate.oMsg.RemoveRange(0, 500)
-                        stPrivate.oMsg.Insert(0, oMsg)
+                        SyncLock stPrivate.oMsg
+                            oMsg = stPrivate.oMsg(499)
+                            oMsg.sValue = "..... Removed 500 messages from queue (" & stPrivate.oMsg.Count & " messages) : Folder " & stPrivate.WriteToPath & " not exist ......"
+                            stPrivate.oMsg.RemoveRange(0, 500)
+                            stPrivate.oMsg.Insert(0, oMsg)
+                        End SyncLock
                     End If
                 End If
             Else
@@ -346,7 +350,9 @@ Public Class CLog
 
         oMsg.sValue = sbWrite.ToString
         Try
-            stPrivate.oMsg.Add(oMsg)
+            SyncLock stPrivate.oMsg
+                stPrivate.oMsg.Add(oMsg)
+            End SyncLock
         Catch ex As Exception
         End Try
         stPrivate.bQueueFull = True

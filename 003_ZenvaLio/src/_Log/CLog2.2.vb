@@ -43,7 +43,8 @@ Public Class CLog2
         _MachineName = Environment.MachineName
 
         vCLQueue._Queue = New List(Of CItem)
-        vCLQueue._FolderNameMain = "Log"
+        ' Set through _Path, so the default folder is created as a set one is.
+        Me._Path = "Log"
 
         vCLQueue._Timer._DateStart = DateTime.UtcNow
         vCLQueue._Timer._Duration = 10000 '10 second
@@ -229,10 +230,12 @@ Public Class CLog2
 
                         ' Works on a private copy so the shared queue is held only for the copy,
                         ' not during file writes.
-                        _CQueue.AddRange(vCLQueue._Queue)
-                        ' Only the items just copied are removed, so messages queued by _Write
-                        ' during the copy stay for the next pass.
-                        vCLQueue._Queue.RemoveRange(0, _CQueue.Count)
+                        SyncLock vCLQueue._Queue
+                            _CQueue.AddRange(vCLQueue._Queue)
+                            ' Only the items just copied are removed, so messages queued by _Write
+                            ' during the copy stay for the next pass.
+                            vCLQueue._Queue.RemoveRange(0, _CQueue.Count)
+                        End SyncLock
 
                     Catch ex As Exception
                         _CQueue.Clear()
@@ -308,7 +311,9 @@ Public Class CLog2
                     If Not _Timer.IsRunning Then
                         _Timer.Restart()
                     ElseIf _Timer.ElapsedMilliseconds >= 30000 Then
-                        vCLQueue._Queue.Clear()
+                        SyncLock vCLQueue._Queue
+                            vCLQueue._Queue.Clear()
+                        End SyncLock
                     End If
                 End If
             Catch ex As Exception
@@ -438,7 +443,9 @@ Public Class CLog2
         If Not vCLQueue._Queue Is Nothing Then
 
             Try
-                vCLQueue._Queue.Add(_Item)
+                SyncLock vCLQueue._Queue
+                    vCLQueue._Queue.Add(_Item)
+                End SyncLock
             Catch ex As Exception
 
             End Try
@@ -461,19 +468,25 @@ Public Class CLog2
 
         Dim _Name As String
         Dim _Day As Integer
+        Dim vFiles() As String = Nothing
 
         If _MaxDay > 0 Then
             Try
-                'MaxYear delete
+                'MaxYear delete, when that whole year lies before the cutoff's year
                 For _Day = 2 To 1 Step -1
                     dtFrom = dtTo.AddYears(-_Day)
 
-                    sbFileName.Clear()
-                    sbFileName.AppendFormat("{0}__{1}__*__{2}.txt", _
-                                            _FilePrefix, _
-                                            GetFolder(dtFrom), _
-                                            _FileSuffix)
-                    _Delete(sbFileName.ToString())
+                    If dtFrom.Year < dtTo.AddDays(-_MaxDay).Year Then
+                        sbFileName.Clear()
+                        sbFileName.AppendFormat("{0}__{1}__*__{2}.txt", _
+                                                GetFolder(dtFrom), _
+                                                _FilePrefix, _
+                                                _FileSuffix)
+                        ZenvaLio._File.modFile._List(sbFileName.ToString(), vFiles)
+                        For Each sFile As String In vFiles
+                            _Delete(sFile)
+                        Next
+                    End If
 
                     dtFrom = DateTime.MinValue
                 Next
@@ -490,23 +503,26 @@ Public Class CLog2
                 'sub Year
                 _Name = String.Empty
                 _Name = Nothing
-                _Name = GetFolder(dtTo) & dtTo.Year.ToString("0000")
+                _Name = GetFolder(dtTo) & "__" & _FilePrefix & "__"
                 ' Months before the cutoff month in the cutoff year. A cutoff in month 4 gives
                 ' months 01 to 03. In month 1 this loop does nothing.
                 _End = dtTo.Month - 1
                 For _Day = 1 To _End
                     sbFileName.Clear()
-                    sbFileName.AppendFormat("{0}__{1}__{2}__{3}.txt", _
-                                            _FilePrefix, _
+                    sbFileName.AppendFormat("{0}*.{1}.{2}__{3}.txt", _
                                             _Name, _
                                             _Day.ToString("00"), _
+                                            dtTo.Year.ToString("0000"), _
                                             _FileSuffix)
-                    _Delete(sbFileName.ToString())
+                    ZenvaLio._File.modFile._List(sbFileName.ToString(), vFiles)
+                    For Each sFile As String In vFiles
+                        _Delete(sFile)
+                    Next
                 Next
 
                 _Name = String.Empty
                 _Name = Nothing
-                _Name = GetFolder(dtTo) & dtTo.Year.ToString("0000") & dtTo.Month.ToString("00")
+                _Name = GetFolder(dtTo) & "__" & _FilePrefix & "__"
 
                 ' Days before the cutoff day in the cutoff month. A cutoff on day 15 gives days 01
                 ' to 14.
@@ -514,10 +530,11 @@ Public Class CLog2
 
                 For _Day = 1 To _End
                     sbFileName.Clear()
-                    sbFileName.AppendFormat("{0}__{1}__{2}__{3}.txt", _
-                                            _FilePrefix, _
+                    sbFileName.AppendFormat("{0}{1}.{2}.{3}__{4}.txt", _
                                             _Name, _
                                             _Day.ToString("00"), _
+                                            dtTo.Month.ToString("00"), _
+                                            dtTo.Year.ToString("0000"), _
                                             _FileSuffix)
                     _Delete(sbFileName.ToString())
                 Next
@@ -547,18 +564,20 @@ Public Class CLog2
         Try
             ' At most one worker runs at a time. A new one starts only after the previous
             ' ProcessQueue has returned.
-            If _th Is Nothing _
-            OrElse Not _th.IsAlive Then
-                _th = Nothing
-                Try
-                    _th = New Threading.Thread(AddressOf ProcessQueue)
-                    ' Background thread, so a pending worker does not keep the process alive at
-                    ' exit.
-                    _th.IsBackground = True
-                    _th.Start()
-                Catch ex As Exception
-                End Try
-            End If
+            SyncLock Me
+                If _th Is Nothing _
+                OrElse Not _th.IsAlive Then
+                    _th = Nothing
+                    Try
+                        _th = New Threading.Thread(AddressOf ProcessQueue)
+                        ' Background thread, so a pending worker does not keep the process alive at
+                        ' exit.
+                        _th.IsBackground = True
+                        _th.Start()
+                    Catch ex As Exception
+                    End Try
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

@@ -173,11 +173,13 @@ Namespace _Log
 
                         Try
                             If stPrivate.oMsg Is Nothing Then Exit Do
-                            vLog.AddRange(stPrivate.oMsg)
+                            SyncLock stPrivate.oMsg
+                                vLog.AddRange(stPrivate.oMsg)
 
-                            ' Only the number of items that were copied is removed from the front.
-                            ' Messages added after the copy stay queued for the next pass.
-                            stPrivate.oMsg.RemoveRange(0, vLog.Count)
+                                ' Only the number of items that were copied is removed from the front.
+                                ' Messages added after the copy stay queued for the next pass.
+                                stPrivate.oMsg.RemoveRange(0, vLog.Count)
+                            End SyncLock
                         Catch ex As Exception
                             ' If the copy or removal fails, this batch is dropped from the local
                             ' list. Whatever the queue still holds is retried.
@@ -246,7 +248,9 @@ Namespace _Log
                             ' queue is discarded. This stops it from growing without limit. The
                             ' empty queue then ends the loop.
                             If sw.ElapsedMilliseconds >= 30000 Then
-                                stPrivate.oMsg.Clear()
+                                SyncLock stPrivate.oMsg
+                                    stPrivate.oMsg.Clear()
+                                End SyncLock
                             End If
                         End If
                     End If
@@ -337,7 +341,9 @@ Namespace _Log
             vMsg.sValue = sGet.ToString
             If stPrivate.oMsg IsNot Nothing Then
                 Try
-                    stPrivate.oMsg.Add(vMsg)
+                    SyncLock stPrivate.oMsg
+                        stPrivate.oMsg.Add(vMsg)
+                    End SyncLock
                 Catch ex As Exception
                 End Try
                 bRet = True
@@ -421,17 +427,19 @@ Namespace _Log
 #Region "Background"
         Private Sub _ThrBackground_Create()
             Try
-                If thrBackground Is Nothing OrElse Not thrBackground.IsAlive Then
-                    thrBackground = Nothing
-                    Try
-                        thrBackground = New Thread(AddressOf Execute_ThrBackground)
-                        ' As a background thread, the worker does not keep the process alive.
-                        ' Messages still queued at exit are not written.
-                        thrBackground.IsBackground = True
-                        thrBackground.Start()
-                    Catch ex As Exception
-                    End Try
-                End If
+                SyncLock Me
+                    If thrBackground Is Nothing OrElse Not thrBackground.IsAlive Then
+                        thrBackground = Nothing
+                        Try
+                            thrBackground = New Thread(AddressOf Execute_ThrBackground)
+                            ' As a background thread, the worker does not keep the process alive.
+                            ' Messages still queued at exit are not written.
+                            thrBackground.IsBackground = True
+                            thrBackground.Start()
+                        Catch ex As Exception
+                        End Try
+                    End If
+                End SyncLock
             Catch ex As Exception
             End Try
         End Sub

@@ -126,6 +126,11 @@ Namespace _Mail
                 If String.IsNullOrEmpty(stPrivate.File) Then stPrivate.File = "http://www.config-host.example/xtcom/xtdata.dat"
 
                 If String.IsNullOrEmpty(Me._InitializationString) Then
+                    ' A download still running ends unheard, and a new worker fetches this file.
+                    If Me.bgw_Download.IsBusy Then
+                        Me.bgw_Download.CancelAsync()
+                        Me.bgw_Download = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
+                    End If
                     Me.bgw_Download.RunWorkerAsync()
                 Else
                     Dim value As String = Me._InitializationString
@@ -144,6 +149,12 @@ Namespace _Mail
             Dim Index As Integer
             Dim MailAdd As MailAddress = Nothing
             Dim src() As String = {}
+            ' The mail and client of a send still running stay its own until it completes.
+            If stPrivate.Smtp IsNot Nothing Then
+                RaiseEvent _evError(EnumError.Undefined, New InvalidOperationException("A mail is still being sent"))
+                RaiseEvent _evStatus(EnumStatus.End)
+                Exit Sub
+            End If
             Try
                 If Not String.IsNullOrEmpty(Me._Smtp) Then
 
@@ -279,6 +290,8 @@ Namespace _Mail
                     If stPrivate.Smtp.Port <> iPort Then stPrivate.Smtp.Port = iPort
                     stPrivate.Smtp.SendAsync(stPrivate.Mail, 1)
                 Catch ex As Exception
+                    ' A send that fails at once ends as a failed send would.
+                    Call Me.Execute_SendCompleted(stPrivate.Smtp, New System.ComponentModel.AsyncCompletedEventArgs(ex, False, Nothing))
 
                 End Try
 
@@ -412,6 +425,7 @@ Namespace _Mail
             End Try
 
             _File.modFile._Delete(BufferFile)
+            If sender.CancellationPending Then Exit Sub
 
             Call Me._DecodeString(BufferData)
 
@@ -421,7 +435,7 @@ Namespace _Mail
             BufferFile = Nothing
 
             Try
-                If Not Me.bgw_Download.CancellationPending Then Me.bgw_Download.CancelAsync()
+                If Not sender.CancellationPending Then sender.CancelAsync()
             Catch ex As Exception
 
             End Try

@@ -277,8 +277,8 @@ Namespace _MediaImport
                 With sTmp
                     .Clear()
                     .Append(sArgument)
-                    .Replace("INFILE", SourceFile)
                     .Replace("INFILETMP", TargetFileTmp)
+                    .Replace("INFILE", SourceFile)
                     sArgument = .ToString
                 End With
             End If

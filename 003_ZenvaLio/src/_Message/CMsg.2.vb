@@ -269,7 +269,7 @@ Namespace _Message
                         aValues.Add(sValueUser)
                      End If
                   Catch ex As Exception
-                     lCnt -= 1
+                     lCnt = aValues.Count - 1
                   End Try
                Next
             End With

@@ -206,9 +206,9 @@ Namespace _Message
                                 vValue.Add(sUser)
                             End If
                         Catch ex2 As Exception
-                            ' Undoes the index increment so vSortedList and vValue stay in step
-                            ' after a failed add.
-                            iIndex -= 1
+                            ' Puts the index back on the last stored value, so vSortedList and
+                            ' vValue stay in step after a failed read or add.
+                            iIndex = vValue.Count - 1
                         End Try
                     Next iLang
                 End With

@@ -444,8 +444,12 @@ Public Module modMiscellaneous
             End If
             If bExist Then
                 Try
+                    ' The image reads its stream for as long as it lives, so it gets its own copy in
+                    ' memory and the file is closed below.
                     oFile = New FileStream(Filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                    oReturn = Image.FromStream(oFile)
+                    Dim oMemory As New MemoryStream
+                    oFile.CopyTo(oMemory)
+                    oReturn = Image.FromStream(oMemory)
                 Catch ex As Exception
 
                 End Try
@@ -3048,6 +3052,9 @@ Public Module modMiscellaneous
                                     If Data.DataArrayPos >= iLast Then
                                         Data.DataArrayPos -= iLast
                                     End If
+                                    ' After a wrap that left less than the terminator at the
+                                    ' start, the terminator begins before the end of the ring.
+                                    If Data.DataArrayPos < 0 Then Data.DataArrayPos += iLast
                                     Exit Do 'Message put into memory.
                                 End If
                             Loop

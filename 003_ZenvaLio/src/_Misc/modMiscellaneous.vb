@@ -31,8 +31,12 @@ Namespace _Misc
                     Try
                         ' ReadWrite sharing lets the file be read while another process holds it
                         ' open for writing.
+                        ' The image reads its stream for as long as it lives, so it gets its own copy
+                        ' in memory and the file is closed below.
                         f = New System.IO.FileStream(Filename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
-                        _Image_Load = Image.FromStream(f)
+                        Dim oMemory As New IO.MemoryStream
+                        f.CopyTo(oMemory)
+                        _Image_Load = Image.FromStream(oMemory)
                     Catch ex As Exception
 
                     End Try

@@ -386,6 +386,7 @@ Namespace _String
                     'delete spaces before next arg
                     PosSpace = vBList.FindIndex(Function(bt As Byte) bt <> Asc(" "c))
                     If PosSpace > 0 Then vBList.RemoveRange(0, PosSpace)
+                    If PosSpace < 0 Then vBList.Clear()
                     If vBList.Count <= 0 Then Exit Do
                     Arg = ExtractArg(oEncoding, vBList, bQuoted)
                     vRtn.Add(Arg)
@@ -650,7 +651,7 @@ Namespace _String
                         If Quote = False Then
                             lLine &= Chr(09) & sArgument
                         Else
-                            lLine &= Chr(32) & sArgument.Replace("""", vbCr) & """"
+                            lLine &= Chr(32) & """" & sArgument.Replace("""", vbCr) & """"
                         End If
                     End If
                 Loop

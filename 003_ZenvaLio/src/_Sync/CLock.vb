@@ -100,6 +100,13 @@ Namespace _Sync
                                 If Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 1) = 0 Then
                                     bLocked = True
                                     bItemAcquired = True 'lock entry aquired.
+                                    ' An append that began meanwhile copies the table, so the
+                                    ' entry is given back and the pass tried again.
+                                    If Threading.Interlocked.Read(Synch.lMT) <> 0 Then
+                                        Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 0)
+                                        bLocked = False
+                                        bItemAcquired = False
+                                    End If
                                 End If
                             ElseIf Threading.Interlocked.Exchange(Synch.lMT, 1) = 0 Then
                                 bLocked = True
@@ -115,6 +122,13 @@ Namespace _Sync
 
 
                             If 0 > lIdLock Then
+                                ' Entries held by other threads are given back before the table
+                                ' is copied or dropped.
+                                For lIdLock = 0 To Locks.Length - 1
+                                    Do While Threading.Interlocked.Read(Locks(lIdLock).lCmp) <> 0
+                                        Threading.Thread.Sleep(1)
+                                    Loop
+                                Next
                                 lIdLock = Locks.Length
                                 ' Past 40000 entries the whole table is dropped before appending,
                                 ' so keys held at that moment are forgotten and start again at
@@ -147,8 +161,8 @@ Namespace _Sync
                                         If TimeOutLogMS > 0 AndAlso bLogTimeOut = False AndAlso _ElapsedMilliseconds(MT) >= TimeOutLogMS Then
                                             bLogTimeOut = True
                                             ' Raised while this entry's lCmp is held, so a handler
-                                            ' that calls _Lock for the same key never gets the
-                                            ' entry.
+                                            ' that calls _Lock for the same key, or for a new key
+                                            ' of this table, never gets it.
                                             RaiseEvent _evNotifyTimeOutLog(Key, Comment)
                                         End If
                                     End If
@@ -187,9 +201,13 @@ Namespace _Sync
                         lIdLock = LockIndex(Key)
                         If 0 > lIdLock Then Exit Do
                         If Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 1) = 0 Then
-                            If Locks(lIdLock).lCnt > 0 Then Locks(lIdLock).lCnt -= 1
+                            ' As in _Lock, an append that began meanwhile goes first.
+                            If Threading.Interlocked.Read(Synch.lMT) = 0 Then
+                                If Locks(lIdLock).lCnt > 0 Then Locks(lIdLock).lCnt -= 1
+                                Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 0)
+                                Exit Do
+                            End If
                             Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 0)
-                            Exit Do
                         End If
                     Catch ex As Exception
 

@@ -398,7 +398,6 @@ Namespace _Time
         Private Function _ToNumber(ByVal Type As EnumTimeObjectType, ByVal Value As Object, ByVal TimeFormat As EnumTimeFormat, FrameType As EnumFrame) As Long
 
             Dim l As Long
-            Dim lValue As Long
 
             Const dtZero As Date = Nothing
             Dim dt As Date = dtZero
@@ -412,11 +411,9 @@ Namespace _Time
                 Case EnumTimeObjectType.Long
                     l = CLng(Value)
                 Case EnumTimeObjectType.Date
-                    s = _ToStr(CDate(Value), TimeFormat, True)
-                    ' If the formatted text is not all digits, the result stays 0.
-                    If Long.TryParse(s, lValue) Then
-                        l = lValue
-                    End If
+                    ' The time of day is packed below, field by field, like a millisecond count.
+                    dt = CDate(Value)
+                    Type = EnumTimeObjectType.Millisecond
                 Case EnumTimeObjectType.String
                     Dim i As Integer
                     s = CStr(Value)
@@ -431,7 +428,7 @@ Namespace _Time
                             If Not Integer.TryParse((s + "000").Substring(9, 3), i) Then i = 0 ' msecs
                             l += i
                         Case EnumTimeFormat.SD
-                            If Not Long.TryParse(s, l) Then l = 0
+                            If Not Long.TryParse(s.Substring(0, 2), l) Then l = 0
                             l *= 1000
                             If Not Integer.TryParse((s + "000").Substring(3, 3), i) Then i = 0 ' msecs
                             l += i
@@ -457,7 +454,7 @@ Namespace _Time
                             If Not Long.TryParse(s, l) Then l = 0
                             l *= 1000
                         Case EnumTimeFormat.H
-                            If Not Long.TryParse(s + "00000", l) Then l = 0
+                            If Not Long.TryParse(s + "0000", l) Then l = 0
                             l *= 1000
                         Case EnumTimeFormat.D
                             If Not Long.TryParse(s.Substring(0, 3), l) Then l = 0

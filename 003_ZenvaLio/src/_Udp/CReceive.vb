@@ -137,6 +137,8 @@ Public Class CReceive
             stPrivate.oClient.BeginReceive(stPrivate.oAsyncRead, 0)
         Catch ex As Exception
             RaiseEvent _evError(_Key, EnumReceiveError.Connect, ex.Message) 'ADD
+            ' A socket that failed to bind is not yet counted by _Disconnect, so it is closed here.
+            If Not stPrivate.bClientInit AndAlso stPrivate.oClient IsNot Nothing Then stPrivate.oClient.Close() : stPrivate.oClient = Nothing
             Call Me._Disconnect()
         End Try
         oLocalIp = Nothing

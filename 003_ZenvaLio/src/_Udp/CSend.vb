@@ -170,7 +170,7 @@ Public Class CSend
             If bListen = True Then
                 If Me._Status = EnumIpStatus.Connected Then
                     Try
-                        stPrivate.oClient.BeginReceive(stPrivate.oAsyncListen, 0)
+                        stPrivate.oClient.BeginReceive(stPrivate.oAsyncListen, stPrivate.oClient)
                     Catch ex As Exception
                     End Try
                 End If
@@ -189,7 +189,7 @@ Public Class CSend
         Dim stArg As New S_ReceiveData : stArg = Nothing
         Dim oIp As IPEndPoint : oIp = Nothing
         Try
-            stArg.vArray = stPrivate.oClient.EndReceive(Obj, oIp)
+            stArg.vArray = CType(Obj.AsyncState, UdpClient).EndReceive(Obj, oIp)
             stArg.Value = stPrivate.oEncoding.GetString(stArg.vArray, 0, stArg.vArray.Length)
             stArg.Sender = Nothing
             ' If the source end point is unknown, Sender keeps its default values.
@@ -210,10 +210,11 @@ Public Class CSend
         stArg = Nothing
         oIp = Nothing
         ' This runs even when the receive above failed, so one bad datagram does not end
-        ' listening. Once _Disconnect has closed and cleared the client, the loop stops here.
+        ' listening. Once _Disconnect has closed, cleared or replaced the client, the loop stops
+        ' here.
         Try
-            If stPrivate.oClient IsNot Nothing Then
-                stPrivate.oClient.BeginReceive(stPrivate.oAsyncListen, 0)
+            If stPrivate.oClient IsNot Nothing AndAlso stPrivate.oClient Is Obj.AsyncState Then
+                stPrivate.oClient.BeginReceive(stPrivate.oAsyncListen, stPrivate.oClient)
             End If
         Catch ex As Exception
         End Try

@@ -152,10 +152,13 @@ Namespace _UdpBigData
 
             oReceiveData.sKey = Key
             oReceiveData.oData = oData
-            _vSendData.Add(oReceiveData)
-            If _ReceiveData_ExecuteImmediately Then
-                _Exec_Timer()
-            End If
+            ' The timer runs the same routine on its own thread, so both take the list's lock.
+            SyncLock _vSendData
+                _vSendData.Add(oReceiveData)
+                If _ReceiveData_ExecuteImmediately Then
+                    _Exec_Timer()
+                End If
+            End SyncLock
 
             sb1.Clear()
             sb1 = Nothing
@@ -167,7 +170,7 @@ Namespace _UdpBigData
             Dim i1Return As Boolean = False
 
             If Value.StartsWith(_TC.c02_Begin) Then
-                If Value.Substring(66, 1) = _TC.c11_ID_Gziped Then
+                If Value.Length > 66 AndAlso Value.Substring(66, 1) = _TC.c11_ID_Gziped Then
                     Dim i1CheckText As String = Value.Substring(3, 1)
                     If i1CheckText = _TC.c07_Type_RequestReceiveBigData OrElse i1CheckText = _TC.c21_Type_CheckIDBigData Then
                         i1Return = True
@@ -181,7 +184,7 @@ Namespace _UdpBigData
             Dim i1Return As Boolean = False
 
             If Value.StartsWith(_TC.c22_Type_CheckIDGZIP_ToSend) Then
-                If Value.Substring(66, 1) = _TC.c11_ID_Gziped Then
+                If Value.Length > 66 AndAlso Value.Substring(66, 1) = _TC.c11_ID_Gziped Then
                     i1Return = True
                 End If
             End If
@@ -209,7 +212,9 @@ Namespace _UdpBigData
 
         Private Sub r_Receive(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgw_Background.DoWork
             While Me.bgw_Background IsNot Nothing AndAlso Not Me.bgw_Background.CancellationPending
-                _Exec_Timer()
+                SyncLock _vSendData
+                    _Exec_Timer()
+                End SyncLock
                 System.Threading.Thread.Sleep(_TimerSleep)
             End While
 
@@ -266,10 +271,10 @@ Namespace _UdpBigData
                         If _IsReceiveNotice(vTotalData.oData.Value) Then
                             _ReadPackageRquestSendOK(vTotalData.oData.Value, oBigData)
                             If _CheckSameID_RemoveAfter > 0 Then
-                                'Check ID
-                                i1BigData_IndexData = _vCheckID_BigData.FindIndex(Function(oStored As _TS_CheckIDBigData) oStored.sID = oBigData.sID)
+                                'Check ID of each chunk: the chunks of one transfer share the ID
+                                i1BigData_IndexData = _vCheckID_BigData.FindIndex(Function(oStored As _TS_CheckIDBigData) oStored.sID = oBigData.sID & "/" & oBigData.iIndex)
                                 If i1BigData_IndexData < 0 Then
-                                    _vCheckID_BigData.Add(New _TS_CheckIDBigData(oBigData.sID))
+                                    _vCheckID_BigData.Add(New _TS_CheckIDBigData(oBigData.sID & "/" & oBigData.iIndex))
                                     bCheck_CheckID = True
                                 Else
                                     bCheck_CheckID = False

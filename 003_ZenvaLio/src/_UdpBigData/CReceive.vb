@@ -233,11 +233,14 @@ Public Class CReceive
 		
 		oReceiveList.Key = Key
 		oReceiveList.Data = oData
-		vReceiveList.Add(oReceiveList)
-		
-		If Me._ReceiveData_ExecuteImmediately Then
-			Me._Exec_Timer()
-		End If
+		' The timer runs the same routine on its own thread, so both take the list's lock.
+		SyncLock vReceiveList
+			vReceiveList.Add(oReceiveList)
+			
+			If Me._ReceiveData_ExecuteImmediately Then
+				Me._Exec_Timer()
+			End If
+		End SyncLock
 		
 		oSendAck.Clear()
 		oSendAck = Nothing
@@ -294,7 +297,9 @@ Public Class CReceive
 			If bgw_Background Is Nothing Then Exit Do
 			If bgw_Background.CancellationPending Then Exit Do
 			
-			_Exec_Timer()
+			SyncLock vReceiveList
+				_Exec_Timer()
+			End SyncLock
 			Threading.Thread.Sleep(Me._TimerSleep)
 		Loop
 		Try

@@ -475,74 +475,76 @@ Partial Public Class CSend
             ' While this flag is set, _Exec_ReSend skips its work, so a timeout cannot resend or
             ' drop the entry being confirmed.
             _zDBg.runTimer_Processing = True
-            Try
-                _GetBigDataInfo(oData.Value, oResult)
+            SyncLock Me._ToSend
+                Try
+                    _GetBigDataInfo(oData.Value, oResult)
 
-                iValue = _ListTimerSent.FindIndex(Function(p) p.Guid = oResult.Guid)
+                    iValue = _ListTimerSent.FindIndex(Function(p) p.Guid = oResult.Guid)
 
-                If Not iValue < 0 Then
-                    Try
-                        lElapsed = _ListTimerSent(iValue).MSTimer.ElapsedMilliseconds
-                        iFound = Me._ToSend.FindIndex(Function(p) p.Guid = oResult.Guid)
+                    If Not iValue < 0 Then
+                        Try
+                            lElapsed = _ListTimerSent(iValue).MSTimer.ElapsedMilliseconds
+                            iFound = Me._ToSend.FindIndex(Function(p) p.Guid = oResult.Guid)
 
-                        ' Only the head entry can be confirmed; acks for any other entry are
-                        ' ignored.
-                        If iFound = 0 Then
+                            ' Only the head entry can be confirmed; acks for any other entry are
+                            ' ignored.
+                            If iFound = 0 Then
 
-                            ' The ack must echo the current segment index and segment count. Stale
-                            ' or repeated acks for earlier segments fail this and are ignored.
-                            If String.Compare(_ToSend(iFound).Guid, oResult.Guid, StringComparison.Ordinal) = 0 AndAlso oResult.Index_Confirmed = _ToSend(iFound).Index_Confirmed AndAlso oResult.Segments = _ToSend(iFound).Segments Then
-                                If oResult.Index_Confirmed = oResult.Segments Then
-                                    ' Successful
-                                    Try
-                                        If _ToSend(iFound).ByteData Is Nothing Then
-                                            sData = _ToSend(iFound).Data
-                                        Else
-                                            ' Bytes are turned back into text with the system
-                                            ' default code page, the same encoding used for the
-                                            ' zip marker.
-                                            sData = Text.Encoding.Default.GetString(_ToSend(iFound).ByteData.ToArray)
-                                        End If
-                                    Catch ex As Exception
-
-                                    End Try
-
-                                    ' Raise event on Confirm only for the last one
-                                    Try
-                                        RaiseEvent _evSend(Key, oResult.Guid, ZenvaLio._Udp.EnumSendStatus.End, sData)
-                                    Catch ex As Exception
-
-                                    End Try
-                                End If
-                                Try
-
-                                    ' The measured round trip feeds the size bucket of this entry.
-                                    ' The queue entry is removed only after the last segment;
-                                    ' earlier segments leave it at the head.
-                                    Me._Stats(Me._ListTimerSent(iValue).Seconds).TimeStamp_Update(CInt(lElapsed))
-                                    Me._ListTimerSent(iValue).Reset()
-                                    Me._ListTimerSent.RemoveAt(iValue)
+                                ' The ack must echo the current segment index and segment count. Stale
+                                ' or repeated acks for earlier segments fail this and are ignored.
+                                If String.Compare(_ToSend(iFound).Guid, oResult.Guid, StringComparison.Ordinal) = 0 AndAlso oResult.Index_Confirmed = _ToSend(iFound).Index_Confirmed AndAlso oResult.Segments = _ToSend(iFound).Segments Then
                                     If oResult.Index_Confirmed = oResult.Segments Then
-                                        Me._ToSend.RemoveAt(iFound)
+                                        ' Successful
+                                        Try
+                                            If _ToSend(iFound).ByteData Is Nothing Then
+                                                sData = _ToSend(iFound).Data
+                                            Else
+                                                ' Bytes are turned back into text with the system
+                                                ' default code page, the same encoding used for the
+                                                ' zip marker.
+                                                sData = Text.Encoding.Default.GetString(_ToSend(iFound).ByteData.ToArray)
+                                            End If
+                                        Catch ex As Exception
+
+                                        End Try
+
+                                        ' Raise event on Confirm only for the last one
+                                        Try
+                                            RaiseEvent _evSend(Key, oResult.Guid, ZenvaLio._Udp.EnumSendStatus.End, sData)
+                                        Catch ex As Exception
+
+                                        End Try
                                     End If
+                                    Try
 
-                                Catch ex As Exception
+                                        ' The measured round trip feeds the size bucket of this entry.
+                                        ' The queue entry is removed only after the last segment;
+                                        ' earlier segments leave it at the head.
+                                        Me._Stats(Me._ListTimerSent(iValue).Seconds).TimeStamp_Update(CInt(lElapsed))
+                                        Me._ListTimerSent(iValue).Reset()
+                                        Me._ListTimerSent.RemoveAt(iValue)
+                                        If oResult.Index_Confirmed = oResult.Segments Then
+                                            Me._ToSend.RemoveAt(iFound)
+                                        End If
 
-                                End Try
-                                ' Lets the next timer tick send the following segment or the next
-                                ' queue entry.
-                                _zDBg.runAck = _enumRunAck.ReadyToSend
+                                    Catch ex As Exception
+
+                                    End Try
+                                    ' Lets the next timer tick send the following segment or the next
+                                    ' queue entry.
+                                    _zDBg.runAck = _enumRunAck.ReadyToSend
+                                End If
                             End If
-                        End If
 
-                    Catch ex As Exception
+                        Catch ex As Exception
 
-                    End Try
-                End If
+                        End Try
+                    End If
 
-            Catch ex As Exception
+                Catch ex As Exception
 
-            End Try
+                End Try
+            End SyncLock
             _zDBg.runTimer_Processing = False
 
         Else
@@ -617,20 +619,22 @@ Partial Public Class CSend
             sTemp = sValue
         End If
 
-        If iIndex < 0 OrElse iIndex >= _ToSend.Count Then
-            _ToSend.Add(New _sByteToSend(sTemp, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-            iPos = _ToSend.Count - 1
-        Else
-            ' An entry being sent must stay at index 0, because the ack handler and the resend
-            ' loop only work on the head. An insert at 0 therefore lands at 1.
-            If iIndex = 0 AndAlso _zDBg.runAck = _enumRunAck.Sending Then iIndex += 1
-            _ToSend.Insert(iIndex, New _sByteToSend(sTemp, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-            iPos = iIndex
-        End If
+        SyncLock _ToSend
+            If iIndex < 0 OrElse iIndex >= _ToSend.Count Then
+                _ToSend.Add(New _sByteToSend(sTemp, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+                iPos = _ToSend.Count - 1
+            Else
+                ' An entry being sent must stay at index 0, because the ack handler and the resend
+                ' loop only work on the head. An insert at 0 therefore lands at 1.
+                If iIndex = 0 AndAlso _zDBg.runAck = _enumRunAck.Sending Then iIndex += 1
+                _ToSend.Insert(iIndex, New _sByteToSend(sTemp, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+                iPos = iIndex
+            End If
 
-        ' A caller ID replaces the generated guid. Acks are matched by FindIndex, so with
-        ' duplicate IDs the first queue entry with that guid wins.
-        If Not String.IsNullOrEmpty(sID) Then _ToSend(iPos).Guid = sID
+            ' A caller ID replaces the generated guid. Acks are matched by FindIndex, so with
+            ' duplicate IDs the first queue entry with that guid wins.
+            If Not String.IsNullOrEmpty(sID) Then _ToSend(iPos).Guid = sID
+        End SyncLock
 
         Return _ToSend(iPos).Guid
     End Function
@@ -646,17 +650,19 @@ Partial Public Class CSend
             dataSend.AddRange(vByte)
         End If
 
-        If iIndex < 0 OrElse iIndex >= _ToSend.Count Then
-            _ToSend.Add(New _sByteToSend(dataSend.ToArray, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-            iPos = _ToSend.Count - 1
-        Else
-            ' Same rule as the string overload: the in-flight head is never displaced.
-            If iIndex = 0 AndAlso _zDBg.runAck = _enumRunAck.Sending Then iIndex += 1
-            _ToSend.Insert(iIndex, New _sByteToSend(dataSend.ToArray, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-            iPos = iIndex
-        End If
+        SyncLock _ToSend
+            If iIndex < 0 OrElse iIndex >= _ToSend.Count Then
+                _ToSend.Add(New _sByteToSend(dataSend.ToArray, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+                iPos = _ToSend.Count - 1
+            Else
+                ' Same rule as the string overload: the in-flight head is never displaced.
+                If iIndex = 0 AndAlso _zDBg.runAck = _enumRunAck.Sending Then iIndex += 1
+                _ToSend.Insert(iIndex, New _sByteToSend(dataSend.ToArray, True, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+                iPos = iIndex
+            End If
 
-        If Not String.IsNullOrEmpty(sID) Then _ToSend(iPos).Guid = sID
+            If Not String.IsNullOrEmpty(sID) Then _ToSend(iPos).Guid = sID
+        End SyncLock
 
         dataSend.Clear()
         dataSend = Nothing
@@ -669,13 +675,17 @@ Partial Public Class CSend
     ''' zip, and the ID is always generated.
     ''' </summary>
     Public Function _Send_Async(Value As String) As String
-        _ToSend.Add(New _sByteToSend(Value, False, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-        Return _ToSend(_ToSend.Count - 1).Guid
+        SyncLock _ToSend
+            _ToSend.Add(New _sByteToSend(Value, False, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+            Return _ToSend(_ToSend.Count - 1).Guid
+        End SyncLock
     End Function
 
     Public Function _Send_Async(vByte As Byte()) As String
-        _ToSend.Add(New _sByteToSend(vByte, False, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
-        Return _ToSend(_ToSend.Count - 1).Guid
+        SyncLock _ToSend
+            _ToSend.Add(New _sByteToSend(vByte, False, _zDBg.runSend_IsSegmented, Me._MaxSize, Me._MaxSize_Async))
+            Return _ToSend(_ToSend.Count - 1).Guid
+        End SyncLock
     End Function
 
     Public Sub _Clear()
@@ -694,7 +704,9 @@ Partial Public Class CSend
     ''' </summary>
     Public Sub _Exec_Timer()
         Try
-            _Exec_ReSend()
+            SyncLock Me._ToSend
+                _Exec_ReSend()
+            End SyncLock
         Catch ex As Exception
 
         End Try
@@ -742,8 +754,9 @@ Partial Public Class CSend
                             _zDBg.runAck = _enumRunAck.Sending
 
                             ' The bucket index is Length/1000 rounded: 35000 gives 35, and 2500
-                            ' gives 2 (ties round to even). _Stats holds buckets 0 to 70 only.
-                            Me._ListTimerSent.Add(New _cTimerSent(Me._ToSend(iIndex).Guid, CInt(Me._ToSend(iIndex).Length / 1000)))
+                            ' gives 2 (ties round to even). _Stats holds buckets 0 to 70 only, so
+                            ' a longer payload takes the last one.
+                            Me._ListTimerSent.Add(New _cTimerSent(Me._ToSend(iIndex).Guid, Math.Min(CInt(Me._ToSend(iIndex).Length / 1000), Me._Stats.Count - 1)))
                             TimerSent = Me._ListTimerSent.Count - 1
 
                             Me._Exec_Send(TimerSent, iIndex)

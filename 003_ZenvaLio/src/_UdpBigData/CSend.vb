@@ -314,62 +314,64 @@ Public Class CSend
             ' Stops _Perform_Send, running on the worker thread, from retrying or removing entries
             ' while vSend and vSending are changed here.
             stPrivate.bFreezeTimer = True
-            Try
-                Dim oHead As New S_Header
-                _GetHeader(oData.Value, oHead)
-                Dim iSending As Integer = vSending.FindIndex(Function(x) x.ID = oHead.ID)
-                If iSending >= 0 Then
-                    Dim swElapsed As Long, iSend As Integer
-                    Dim Value As String = ""
-                    Try
-                        swElapsed = vSending(iSending).swElapsed.ElapsedMilliseconds
-                        iSend = vSend.FindIndex(Function(x) x.ID = oHead.ID)
-                        ' Only an ack for the head of the queue is accepted, and only for the
-                        ' exact step currently in flight. Late or duplicate acks for earlier steps
-                        ' are ignored.
-                        If iSend = 0 Then
-                            If String.Compare(vSend(iSend).ID, oHead.ID, StringComparison.Ordinal) = 0 Then
-                                If oHead.iStep = vSend(iSend).iPacket AndAlso oHead.iStepMax = vSend(iSend).iPacketMax Then  'ACK RICEVUTO 
-                                    If oHead.iStep = oHead.iStepMax Then
+            SyncLock vSend
+                Try
+                    Dim oHead As New S_Header
+                    _GetHeader(oData.Value, oHead)
+                    Dim iSending As Integer = vSending.FindIndex(Function(x) x.ID = oHead.ID)
+                    If iSending >= 0 Then
+                        Dim swElapsed As Long, iSend As Integer
+                        Dim Value As String = ""
+                        Try
+                            swElapsed = vSending(iSending).swElapsed.ElapsedMilliseconds
+                            iSend = vSend.FindIndex(Function(x) x.ID = oHead.ID)
+                            ' Only an ack for the head of the queue is accepted, and only for the
+                            ' exact step currently in flight. Late or duplicate acks for earlier steps
+                            ' are ignored.
+                            If iSend = 0 Then
+                                If String.Compare(vSend(iSend).ID, oHead.ID, StringComparison.Ordinal) = 0 Then
+                                    If oHead.iStep = vSend(iSend).iPacket AndAlso oHead.iStepMax = vSend(iSend).iPacketMax Then  'ACK RICEVUTO 
+                                        If oHead.iStep = oHead.iStepMax Then
+                                            Try
+                                                If vSend(iSend).vByte Is Nothing Then
+                                                    Value = vSend(iSend).Value
+                                                Else
+                                                    Value = Text.Encoding.Default.GetString(vSend(iSend).vByte.ToArray)
+                                                End If
+                                            Catch ex As Exception
+
+                                            End Try
+                                            Try
+                                                RaiseEvent _evSend(Key, oHead.ID, ZenvaLio._Udp.EnumSendStatus.End, Value)
+                                            Catch ex As Exception
+
+                                            End Try
+                                        End If
                                         Try
-                                            If vSend(iSend).vByte Is Nothing Then
-                                                Value = vSend(iSend).Value
-                                            Else
-                                                Value = Text.Encoding.Default.GetString(vSend(iSend).vByte.ToArray)
-                                            End If
+                                            vTimeOut(vSending(iSending).IndexTimeOut)._AddRTT(CInt(swElapsed))
+                                            vSending(iSending)._Close()
+                                            vSending.RemoveAt(iSending)
+                                            ' The queue head is removed only after the final step is
+                                            ' acknowledged. Earlier steps leave it in place for the
+                                            ' next chunk.
+                                            If oHead.iStep = oHead.iStepMax Then vSend.RemoveAt(iSend)
                                         Catch ex As Exception
 
                                         End Try
-                                        Try
-                                            RaiseEvent _evSend(Key, oHead.ID, ZenvaLio._Udp.EnumSendStatus.End, Value)
-                                        Catch ex As Exception
-
-                                        End Try
+                                        ' Returning to None makes the next timer tick open a new
+                                        ' C_Sending and send the following chunk, because iPacket was
+                                        ' already advanced by _Execute_Send.
+                                        stPrivate.Status = Enum_Status.None
                                     End If
-                                    Try
-                                        vTimeOut(vSending(iSending).IndexTimeOut)._AddRTT(CInt(swElapsed))
-                                        vSending(iSending)._Close()
-                                        vSending.RemoveAt(iSending)
-                                        ' The queue head is removed only after the final step is
-                                        ' acknowledged. Earlier steps leave it in place for the
-                                        ' next chunk.
-                                        If oHead.iStep = oHead.iStepMax Then vSend.RemoveAt(iSend)
-                                    Catch ex As Exception
-
-                                    End Try
-                                    ' Returning to None makes the next timer tick open a new
-                                    ' C_Sending and send the following chunk, because iPacket was
-                                    ' already advanced by _Execute_Send.
-                                    stPrivate.Status = Enum_Status.None
                                 End If
                             End If
-                        End If
-                    Catch ex As Exception
-                    End Try
-                End If
-            Catch ex As Exception
+                        Catch ex As Exception
+                        End Try
+                    End If
+                Catch ex As Exception
 
-            End Try
+                End Try
+            End SyncLock
             stPrivate.bFreezeTimer = False
         Else
             RaiseEvent _evReceive(Key, "", oData)
@@ -431,20 +433,23 @@ Public Class CSend
             ValueNew = Value
         End If
         Dim iNew As Integer
-        If iIndex < 0 OrElse iIndex >= vSend.Count Then
-            vSend.Add(New C_Send(ValueNew, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
-            iNew = vSend.Count - 1
-        Else
-            ' When the index is 0 and sending is in progress, the new entry goes to index 1 so the
-            ' entry at the head stays the one whose steps are being acknowledged.
-            If iIndex = 0 AndAlso stPrivate.Status = Enum_Status.Sending Then iIndex += 1 'per non sostituire il primo
-            vSend.Insert(iIndex, New C_Send(ValueNew, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
-            iNew = iIndex
-        End If
-        ' A caller-supplied ID replaces the generated one and is carried in every header, so it
-        ' must fit the 32-character ID field.
-        If String.IsNullOrEmpty(ID) = False Then vSend(iNew).ID = ID
-        Dim tmp As String = vSend(iNew).ID
+        Dim tmp As String
+        SyncLock vSend
+            If iIndex < 0 OrElse iIndex >= vSend.Count Then
+                vSend.Add(New C_Send(ValueNew, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
+                iNew = vSend.Count - 1
+            Else
+                ' When the index is 0 and sending is in progress, the new entry goes to index 1 so the
+                ' entry at the head stays the one whose steps are being acknowledged.
+                If iIndex = 0 AndAlso stPrivate.Status = Enum_Status.Sending Then iIndex += 1 'per non sostituire il primo
+                vSend.Insert(iIndex, New C_Send(ValueNew, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
+                iNew = iIndex
+            End If
+            ' A caller-supplied ID replaces the generated one and is carried in every header, fitted
+            ' to the 32-character ID field: a shorter one is padded with spaces, a longer one cut.
+            If String.IsNullOrEmpty(ID) = False Then vSend(iNew).ID = ID.PadRight(32).Substring(0, 32)
+            tmp = vSend(iNew).ID
+        End SyncLock
         ValueNew = Nothing
         Return tmp
     End Function
@@ -457,16 +462,19 @@ Public Class CSend
         End If
 
         Dim iNew As Integer
-        If iIndex < 0 OrElse iIndex >= vSend.Count Then
-            vSend.Add(New C_Send(vNew.ToArray, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
-            iNew = vSend.Count - 1
-        Else
-            If iIndex = 0 AndAlso stPrivate.Status = Enum_Status.Sending Then iIndex += 1 'per non sostituire il primo
-            vSend.Insert(iIndex, New C_Send(vNew.ToArray, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
-            iNew = iIndex
-        End If
-        If String.IsNullOrEmpty(ID) = False Then vSend(iNew).ID = ID
-        Dim tmp As String = vSend(iNew).ID
+        Dim tmp As String
+        SyncLock vSend
+            If iIndex < 0 OrElse iIndex >= vSend.Count Then
+                vSend.Add(New C_Send(vNew.ToArray, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
+                iNew = vSend.Count - 1
+            Else
+                If iIndex = 0 AndAlso stPrivate.Status = Enum_Status.Sending Then iIndex += 1 'per non sostituire il primo
+                vSend.Insert(iIndex, New C_Send(vNew.ToArray, True, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async))
+                iNew = iIndex
+            End If
+            If String.IsNullOrEmpty(ID) = False Then vSend(iNew).ID = ID.PadRight(32).Substring(0, 32)
+            tmp = vSend(iNew).ID
+        End SyncLock
         vNew.Clear()
         vNew = Nothing
         Return tmp
@@ -474,21 +482,27 @@ Public Class CSend
     Public Function _Send_Async(ByVal Value As String) As String
         ' Queued without acknowledgement: no header, no compression, and the whole value goes out
         ' as one datagram whatever its size.
-        vSend.Add((New C_Send(Value, False, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async)))
-        Return vSend(vSend.Count - 1).ID
+        SyncLock vSend
+            vSend.Add((New C_Send(Value, False, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async)))
+            Return vSend(vSend.Count - 1).ID
+        End SyncLock
     End Function
     Public Function _Send_Async(ByVal vByte As Byte()) As String
-        vSend.Add((New C_Send(vByte, False, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async)))
-        Return vSend(vSend.Count - 1).ID
+        SyncLock vSend
+            vSend.Add((New C_Send(vByte, False, stPrivate.bMultiClient, _MaxSize, _MaxSize_Async)))
+            Return vSend(vSend.Count - 1).ID
+        End SyncLock
     End Function
     Public Sub _Clear()
-        If stPrivate.Status = Enum_Status.None Then
-            vSend.Clear()
-        Else
-            ' While sending, the head entry is kept so it still matches its pending vSending entry
-            ' and incoming acks.
-            If vSend.Count > 1 Then vSend.RemoveRange(1, vSend.Count - 1)
-        End If
+        SyncLock vSend
+            If stPrivate.Status = Enum_Status.None Then
+                vSend.Clear()
+            Else
+                ' While sending, the head entry is kept so it still matches its pending vSending entry
+                ' and incoming acks.
+                If vSend.Count > 1 Then vSend.RemoveRange(1, vSend.Count - 1)
+            End If
+        End SyncLock
     End Sub
     Private Sub bgw_Background_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgw_Background.DoWork
         ' Polls every _TimerSleep ms until cancelled. With _InternalTimer False, callers must
@@ -507,7 +521,10 @@ Public Class CSend
     End Sub
     Public Sub _Exec_Timer()
         Try
-            _Perform_Send()
+            ' Acks and new payloads change the same lists on other threads, under this lock.
+            SyncLock vSend
+                _Perform_Send()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

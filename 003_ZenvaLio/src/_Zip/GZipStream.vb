@@ -95,7 +95,13 @@ Public Class GZipStream
             oIO.Position = 0
             Using GZip As Compression.GZipStream = _
                   New Compression.GZipStream(oIO, Compression.CompressionMode.Decompress)
-                GZip.Read(v, 0, v.Length)
+                ' One read may return less than asked, so reading goes on until v is full.
+                Dim iRead As Integer = 0
+                Do While iRead < v.Length
+                    Dim iCount As Integer = GZip.Read(v, iRead, v.Length - iRead)
+                    If iCount = 0 Then Exit Do
+                    iRead += iCount
+                Loop
             End Using
 
         Finally

@@ -28,7 +28,7 @@ Namespace Nuclex.Support.Cloning
         Public Shared Function GetFieldInfosIncludingBaseClasses([type] As Type, bindingFlags As BindingFlags) As FieldInfo()
             Dim fieldInfos As FieldInfo() = [type].GetFields(bindingFlags)
 
-            If [type].BaseType = GetType(Object) Then
+            If [type].BaseType Is Nothing OrElse [type].BaseType = GetType(Object) Then
                 Return fieldInfos
             Else
                 ' Fields of the given type come first, followed by each base class in turn.
