@@ -1092,9 +1092,9 @@ Namespace _Config
 
                 Select Case nodeType
                   Case XmlNodeType.Element
-                    ' An empty key element such as <Size/> gives no EndElement. The next Element,
-                    ' arriving while inValue is still set, closes it first. The empty key adds no
-                    ' item.
+                    ' An Element arriving while inValue is still set closes the open key first. An
+                    ' empty key element such as <Size/> gives no EndElement: its level is undone
+                    ' below, and it adds no item.
                     If inValue Then
                       inValue = False
                       depth -= 1
@@ -1114,7 +1114,6 @@ Namespace _Config
                       key = reader.Name
                       inValue = True
                     End If
-                    ' A self-closing key gives no EndElement, so its level is undone here.
                     If reader.IsEmptyElement AndAlso depth = 1 Then
                       inValue = False
                       depth -= 1
