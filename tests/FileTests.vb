@@ -121,6 +121,10 @@ Public Class FileTests
         File.WriteAllText(sFolder & "a.txt", "1")
         Assert.True(WaitFor(Function() Seen("w:Created:a.txt") OrElse Seen("w:Changed:a.txt"), 5000))
         Threading.Thread.Sleep(1100)
+        ' A Changed from the creation must not stand for the one of this append.
+        SyncLock vSeen
+            vSeen.Clear()
+        End SyncLock
         File.AppendAllText(sFolder & "a.txt", "22")
         Assert.True(WaitFor(Function() Seen("w:Changed:a.txt"), 5000))
         File.Delete(sFolder & "a.txt")

@@ -1,10 +1,8 @@
-Module Helpers
-    Sub New()
-        ' Test classes run side by side, and many keep a worker loop on a pool thread; more pool
-        ' threads up front keep socket callbacks from waiting for new ones.
-        Threading.ThreadPool.SetMinThreads(32, 32)
-    End Sub
+' Test classes run one after another: UDP big data, watchers and logs wait on timings that
+' other classes' worker loops would stretch.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+Module Helpers
     ''' <summary>A new empty folder under the system's temporary folder, with a trailing separator.</summary>
     Function NewFolder() As String
         Dim sFolder = Path.Combine(Path.GetTempPath(), "zl_" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
