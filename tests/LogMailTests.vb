@@ -67,7 +67,7 @@ Public Class LogMailTests
 
             Threading.Thread.Sleep(500)
             oMail._Send("Hello subject", "Hello body")
-            ' A second mail waits for the first to be sent.
+            ' A second mail is refused while the first is being sent.
             oMail._Send("again", "again")
             Assert.Equal({CMail.EnumError.Undefined}, vErrors.ToArray())
             Assert.True(WaitFor(Function() iEnd = 2, 15000))
