@@ -580,8 +580,6 @@ exit_sub: vValue = vValueList.ToArray
         If String.IsNullOrEmpty(Header) Then GoTo exit_sub
         If String.IsNullOrEmpty(Detail) Then GoTo exit_sub
 
-        _Execute_LoadFile()
-
         'REM Supaya seluruh data yang ada di dalam file C.COnfig dengan seluruh nilai detail = detail item, bisa di hapus
         If String.IsNullOrEmpty(Value) Then
             _DeleteDetail(Header, Detail)
@@ -589,6 +587,7 @@ exit_sub: vValue = vValueList.ToArray
             GoTo exit_sub
         End If
 
+        _Execute_LoadFile()
         _SetHeaderArrayIndex(Header)
         _SetDetailArrayIndex(Detail)
 

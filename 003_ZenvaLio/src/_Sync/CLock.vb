@@ -98,14 +98,13 @@ Namespace _Sync
                             lIdLock = LockIndex(Key)
                             If lIdLock >= 0 Then
                                 If Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 1) = 0 Then
-                                    bLocked = True
-                                    bItemAcquired = True 'lock entry aquired.
                                     ' An append that began meanwhile copies the table, so the
                                     ' entry is given back and the pass tried again.
-                                    If Threading.Interlocked.Read(Synch.lMT) <> 0 Then
+                                    If Threading.Interlocked.Read(Synch.lMT) = 0 Then
+                                        bLocked = True
+                                        bItemAcquired = True 'lock entry aquired.
+                                    Else
                                         Threading.Interlocked.Exchange(Locks(lIdLock).lCmp, 0)
-                                        bLocked = False
-                                        bItemAcquired = False
                                     End If
                                 End If
                             ElseIf Threading.Interlocked.Exchange(Synch.lMT, 1) = 0 Then
