@@ -420,11 +420,12 @@ Namespace _File
             If String.IsNullOrEmpty(File) = False Then
                 If lTimeout > 0 Then
                     'Timeout One Thread
-                    oThread = New Threading.Thread(Sub() _CurrentThread_List_GetItems(File, bWithSubFolder, oList))
+                    Dim oWorkList As List(Of String) = oList
+                    oThread = New Threading.Thread(Sub() _CurrentThread_List_GetItems(File, bWithSubFolder, oWorkList))
                     oThread.Start()
 
                     If oThread.Join(CInt(lTimeout)) = False Then
-                        oList.Clear()
+                        oList = New List(Of String)
 
                         oThread.Abort()
                     End If

@@ -670,15 +670,16 @@ Public Module modFile
             'リストの生成
             If TimeOut > 0 Then
                 'スレッドの生成
-                th = New System.Threading.Thread(Sub() Call Sub_List(File, bSubFolder, oList))
+                Dim oWorkList As List(Of String) = oList
+                th = New System.Threading.Thread(Sub() Call Sub_List(File, bSubFolder, oWorkList))
                 'スレッドの開始
                 th.Start()
                 'スレッドの待機
                 ret = th.Join(CInt(TimeOut))
                 'Timeout発生
                 If ret = False Then
-                    ' A timeout returns an empty array.
-                    oList.Clear()
+                    ' A timeout returns an empty array; the worker keeps adding to its own list.
+                    oList = New List(Of String)
 
                     'スレッド破棄
                     th.Abort()

@@ -480,12 +480,13 @@ Namespace _Folder
                 If TimeOut > 0 Then
                     ' Ja, sichere Funktion mit Timeout-Unterstuetzung
 
-                    vvThread = New Threading.Thread(Sub() _ArrayFolder(Folder, slAllFiles))
+                    Dim slWorkFiles As Collections.Generic.List(Of String) = slAllFiles
+                    vvThread = New Threading.Thread(Sub() _ArrayFolder(Folder, slWorkFiles))
 
                     vvThread.Start()
 
                     If vvThread.Join(TimeOut) = False Then
-                        ' Timeout: the worker may still add to the old list while it stops
+                        ' Timeout: the worker keeps adding to its own list while it stops
                         slAllFiles = New List(Of String)
                         vvThread.Abort()
                     End If
@@ -551,12 +552,13 @@ Namespace _Folder
                 If TimeOut > 0 Then
                     ' Ja, sichere Funktion mit Timeout-Unterstuetzung
 
-                    vvThread = New Threading.Thread(Sub() _ArrayFolderWithSub(Folder, slAllFiles))
+                    Dim slWorkFiles As Collections.Generic.List(Of String) = slAllFiles
+                    vvThread = New Threading.Thread(Sub() _ArrayFolderWithSub(Folder, slWorkFiles))
 
                     vvThread.Start()
 
                     If vvThread.Join(TimeOut) = False Then
-                        ' Timeout: the worker may still add to the old list while it stops
+                        ' Timeout: the worker keeps adding to its own list while it stops
                         slAllFiles = New List(Of String)
                         vvThread.Abort()
                     End If

@@ -467,14 +467,15 @@ Public Module modFolder
         If Not (String.IsNullOrEmpty(Folder)) Then
             If TimeOut > 0 Then
                 'Non blocking solution
-                _Thread = New Threading.Thread(Sub() Sub_List(Folder, oList))
+                Dim oWorkList As List(Of String) = oList
+                _Thread = New Threading.Thread(Sub() Sub_List(Folder, oWorkList))
                 _Thread.Start()
                 'Waiting for results
                 bOk = _Thread.Join(CInt(TimeOut))
                 If Not (bOk) Then
                     ' A timeout discards any partial results, so the caller gets either everything
-                    ' or nothing.
-                    oList.Clear()
+                    ' or nothing. The worker keeps adding to its own list while it stops.
+                    oList = New List(Of String)
                     _Thread.Abort()
                 End If
                 _Thread = Nothing
@@ -522,12 +523,13 @@ Public Module modFolder
         If Not (String.IsNullOrEmpty(Folder)) Then
             If TimeOut > 0 Then
                 'Non blocking solution
-                _Thread = New Threading.Thread(Sub() Sub_ListWithSubFolder(Folder, oList))
+                Dim oWorkList As List(Of String) = oList
+                _Thread = New Threading.Thread(Sub() Sub_ListWithSubFolder(Folder, oWorkList))
                 _Thread.Start()
                 'Waiting for results
                 bOk = _Thread.Join(CInt(TimeOut))
                 If Not (bOk) Then
-                    ' The worker may still add to the old list while it stops.
+                    ' The worker keeps adding to its own list while it stops.
                     oList = New List(Of String)
                     _Thread.Abort()
                 End If
