@@ -144,7 +144,6 @@ Implements IComWrapperH
 
     <ComVisible(True)>
     Public Function _Products() As String() Implements IComWrapperH._Products
-        Dim bufS As String = String.Empty
         Dim Products() As CCheckKey.S_Product = {}
         Dim Ret() As String = {}
 
@@ -172,9 +171,6 @@ Implements IComWrapperH
         _Products = Ret
 
         Erase Products, Ret
-
-        bufS = Nothing
-
     End Function
 
     <ComVisible(True)>
@@ -223,7 +219,7 @@ Implements IComWrapperH
     End Sub
 
 
-    Private Sub __ProductList(ByVal iKey As Integer, ByVal sKey As CCheckKey.S_Key) Handles oKey._evChanged
+    Private Sub oKey__evChanged(ByVal iKey As Integer, ByVal sKey As CCheckKey.S_Key) Handles oKey._evChanged
         ' Every change event from oKey raises the flag, and it stays raised until a caller writes
         ' 0 or less.
         Me._IsChanged = 255
