@@ -15,11 +15,16 @@ Namespace My
     End Class
 End Namespace
 
-<Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
- Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-Friend Module SettingsAccess
+Namespace My
 
-    Friend Function GetSettings() As Global.PelnoRen.My.MySettings
-        Return Global.PelnoRen.My.MySettings.Default
-    End Function
-End Module
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
+    Friend Module MySettingsProperty
+
+        Friend ReadOnly Property Settings() As Global.PelnoRen.My.MySettings
+            Get
+                Return Global.PelnoRen.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,25 +1,31 @@
-<Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
- Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
- Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
-Friend Module Resources2
+Namespace My.Resources
 
-    Private resourceMan As Global.System.Resources.ResourceManager
+    <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+    Friend Module Resources
 
-    Private resourceCulture As Global.System.Globalization.CultureInfo
+        Private resourceMan As Global.System.Resources.ResourceManager
 
-    Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
-        If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("My.Resources.Resources", GetType(Resources2).Assembly)
-            resourceMan = temp
-        End If
-        Return resourceMan
-    End Function
+        Private resourceCulture As Global.System.Globalization.CultureInfo
 
-    Friend Function GetResourceCulture() As Global.System.Globalization.CultureInfo
-        Return resourceCulture
-    End Function
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+            Get
+                If Object.ReferenceEquals(resourceMan, Nothing) Then
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("My.Resources.Resources", GetType(Resources).Assembly)
+                    resourceMan = temp
+                End If
+                Return resourceMan
+            End Get
+        End Property
 
-    Friend Sub SetResourceCulture(ByVal value As Global.System.Globalization.CultureInfo)
-        resourceCulture = value
-    End Sub
-End Module
+        Friend Property Culture() As Global.System.Globalization.CultureInfo
+            Get
+                Return resourceCulture
+            End Get
+            Set(ByVal value As Global.System.Globalization.CultureInfo)
+                resourceCulture = value
+            End Set
+        End Property
+    End Module
+End Namespace
