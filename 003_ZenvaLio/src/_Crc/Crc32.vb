@@ -14,7 +14,7 @@ Public Class Crc32
             temp = i
             For j As Integer = 8 To 1 Step -1
                 If (temp And 1) = 1 Then
-                    temp = CType((temp >> 1) Xor poly, UInt32)
+                    temp = (temp >> 1) Xor poly
                 Else
                     temp >>= 1
                 End If
@@ -56,7 +56,7 @@ Public Class CRC16
             temp = i
             For j As Integer = 8 To 1 Step -1
                 If (temp And 1) = 1 Then
-                    temp = CType((temp >> 1) Xor poly, UInt16)
+                    temp = (temp >> 1) Xor poly
                 Else
                     temp >>= 1
                 End If
@@ -77,7 +77,7 @@ Public Class CRC16
             crc = (crc >> 8) Xor table(CRCTblIdx)
         Next
 
-        Return CType(Not (crc), UInt16)
+        Return Not (crc)
 
     End Function
 

@@ -156,9 +156,9 @@ Namespace _Menu
                     .MenuItems(.MenuItems.Count - 1).Checked = stMenuDetails.Checked
                 End With
             Else
-                For iCount = 0 To CType(oMenu.MenuItems.Count - 1, Integer)
+                For iCount = 0 To oMenu.MenuItems.Count - 1
 
-                    With CType(oMenu.MenuItems().Item(iCount), Object)
+                    With oMenu.MenuItems().Item(iCount)
                         If .Name = oKeyOwner Then
                             With .MenuItems
 
@@ -171,7 +171,7 @@ Namespace _Menu
                             Exit For
                         Else
                             If .MenuItems.Count > 0 Then
-                                bIsOk = Me._Execute_Add(CType(oMenu.MenuItems(iCount), Object), stMenuDetails, oKeyOwner)
+                                bIsOk = Me._Execute_Add(oMenu.MenuItems(iCount), stMenuDetails, oKeyOwner)
                                 If bIsOk Then Exit For
                             End If
                         End If
@@ -193,7 +193,7 @@ Namespace _Menu
             ' Walks backwards so RemoveAt does not shift the items not yet visited. Every match at
             ' a level is removed, each with its whole subtree, and the search descends only into
             ' items that did not match.
-            For iCount = CType(oMenu.MenuItems.Count - 1, Integer) To 0 Step -1
+            For iCount = oMenu.MenuItems.Count - 1 To 0 Step -1
                 If oMenu.MenuItems(iCount).Name = oKey Then
                     oMenu.MenuItems.RemoveAt(iCount)
                 Else
@@ -217,8 +217,8 @@ Continue_Clear:
 
             ' An item with children is emptied first; the next pass finds it childless and removes
             ' it, so the loop ends only when this menu is empty.
-            If CType(oMenu.MenuItems(0).MenuItems, Object).Count > 0 Then
-                Me._Execute_Clear(CType(oMenu.MenuItems(0), Object))
+            If oMenu.MenuItems(0).MenuItems.Count > 0 Then
+                Me._Execute_Clear(oMenu.MenuItems(0))
             Else
                 oMenu.MenuItems.Remove(oMenu.MenuItems(0))
             End If
@@ -238,12 +238,12 @@ Continue_Clear:
 
             ' Counts every item at every depth, separators included. Example: two top items, the
             ' first with three children, gives 5.
-            For iCount = 0 To CType(oLocalMenu.MenuItems.Count - 1, Integer)
+            For iCount = 0 To oLocalMenu.MenuItems.Count - 1
                 nCount += 1
 
-                If CType(oLocalMenu.MenuItems(iCount), Object).MenuItems IsNot Nothing Then
-                    If CType(oLocalMenu.MenuItems(iCount), Object).MenuItems.Count > 0 Then
-                        Me._CountElement(CType(oLocalMenu.MenuItems(iCount), Object), nCount)
+                If oLocalMenu.MenuItems(iCount).MenuItems IsNot Nothing Then
+                    If oLocalMenu.MenuItems(iCount).MenuItems.Count > 0 Then
+                        Me._CountElement(oLocalMenu.MenuItems(iCount), nCount)
                     End If
                 End If
             Next
@@ -251,7 +251,7 @@ Continue_Clear:
 
         Private Sub _MenuItem_Click(ByVal sender As Object, ByVal e As EventArgs)
             ' Only the Name is kept, so the selection is identified by key, not by item instance.
-            stPrivate.oSelected.Clicked = CType(sender, Object).Name
+            stPrivate.oSelected.Clicked = sender.Name
         End Sub
 
         ''' <summary>
@@ -262,7 +262,7 @@ Continue_Clear:
             Dim iCount As Integer
             Dim bIsFound As Boolean = False
 
-            For iCount = 0 To CType(oMenu.MenuItems.Count - 1, Integer)
+            For iCount = 0 To oMenu.MenuItems.Count - 1
                 If oMenu.MenuItems(iCount).Name = oKey Then
                     stPrivate.oSelected.oItem.Add(oKey)
 
