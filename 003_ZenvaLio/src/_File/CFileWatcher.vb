@@ -249,7 +249,6 @@ Public Class CFileWatcher : Implements IDisposable
     Private Sub _Execute_TmrMain()  'Must run on thread
         Dim iCnt As Integer
         Dim sDateTime As String = ""
-        Dim iSize As Long
 
 
         Try

@@ -2374,17 +2374,11 @@ Namespace _Misc
 
 #Region "Funzioni di preparazione array"
             Private Function _PrepareArrayRead(ByVal vArrayRead() As Byte) As Byte()
-                Dim bFind As Boolean
                 Dim i, PrefixSize As Integer
-                Dim LastIndex, vCurrent, Counter As Long
-                Dim sPrefix As String
                 Dim PrefixData As Byte
                 Dim PrefixSizeValue As Long
-                Dim bDifferent As Boolean
-                Dim sCData As String
                 Dim Result() As Byte = New Byte() {}
                 Dim vList As New List(Of Byte)
-                Dim vListString As New List(Of String)
 
                 Select Case stPrivate.Mode
                     Case CMemoryFile_Writer.EnumMode.Parse
@@ -2419,11 +2413,7 @@ Namespace _Misc
                 ' Clear
                 Result = Nothing
                 vList.Clear()
-                vListString.Clear()
-                vListString = Nothing
                 vList = Nothing
-                sPrefix = Nothing
-                sCData = Nothing
             End Function
 
             Private Function _PrepareArray(ByVal vArray() As Byte) As Boolean

@@ -252,7 +252,6 @@ Public Module modTime
         End Select
 
         Dim _mon As Integer
-        Dim bMin As Boolean
         Dim bNeg As Boolean '是否负数
 
         If Type = EnumTimeObjectType.Long Then
