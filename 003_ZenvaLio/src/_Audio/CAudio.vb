@@ -104,7 +104,7 @@ Public Class CAudio
         ' free-standing element. A block-start item opens an entry, and the elements after it run
         ' in sequence inside that block. The entry keeps the longer of the start item and that
         ' running sum.
-        Dim ieCommas As Integer
+        Dim ieIndex As Integer
         Dim oCfg As New CConfig
 
         Dim arHeader(-1) As String
@@ -136,36 +136,36 @@ Public Class CAudio
                 m_FileType = lTmp_Category
             End If
 
-            For ieCommas = 0 To arHeader.Length - 1
+            For ieIndex = 0 To arHeader.Length - 1
                 ' Only sections whose name starts with this prefix are items; all others are
                 ' skipped.
-                If arHeader(ieCommas).ToLower.StartsWith((&H38F9E87%)) = False Then
+                If arHeader(ieIndex).ToLower.StartsWith((&H38F9E87%)) = False Then
 
                     Continue For
                 End If
 
-                sExtension = oCfg._Read(ieCommas, CStr(&H124B5E3E)).ToUpper
+                sExtension = oCfg._Read(ieIndex, CStr(&H124B5E3E)).ToUpper
                 Select Case sExtension
                     Case &H4778725
                         iRepeat = 0
                         iSize = 0
-                        sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
+                        sData = oCfg._Read(ieIndex, CStr(&H128E0359)).ToLower
                         If sData = &H1C4578F9 Then
-                            sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
+                            sFileToCheck = _GetSongToBeChecked(oCfg, ieIndex)
 
                             iLength = _CalculateLength_Internal(sFileToCheck)
 
                             ' Bit value 2 in iFields skips the repeat field and bit value 1 skips
                             ' the size field, leaving them 0. A failed parse also gives 0.
-                            If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
+                            If Integer.TryParse(oCfg._Read(ieIndex, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                                 iFields = Nothing
                             End If
 
-                            If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
+                            If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                                 iRepeat = Nothing
                             End If
 
-                            If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
+                            If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                 iSize = Nothing
                             End If
 
@@ -191,7 +191,7 @@ Public Class CAudio
                         bActive = True
                     Case &H8428F69
                         If bActive Then
-                            sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
+                            sData = oCfg._Read(ieIndex, CStr(&H128E0359)).ToLower
                             If sData = &HE4C5F1C Then
                                 ' For this end type the entry keeps the longer of the start item
                                 ' and the running sum; for any other end type it becomes the
@@ -211,12 +211,12 @@ Public Class CAudio
                     Case &H317AFC32
                         iRepeat = 0
                         iSize = 0
-                        sData = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
+                        sData = oCfg._Read(ieIndex, CStr(&H128E0359)).ToLower
                         Select Case sData
                             Case &HED47E822
                                 ' This element type takes its length from the size field alone,
                                 ' with no file and no repeat.
-                                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
+                                If Integer.TryParse(oCfg._Read(ieIndex, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                     iSize = Nothing
                                 End If
                             Case &H5A3C91D2
@@ -232,19 +232,19 @@ Public Class CAudio
 
                                 RaiseEvent _evResyncTime(_CalculateLength)
                             Case &H1C4578F9
-                                sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
+                                sFileToCheck = _GetSongToBeChecked(oCfg, ieIndex)
 
                                 iLength = _CalculateLength_Internal(sFileToCheck)
 
-                                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
+                                If Integer.TryParse(oCfg._Read(ieIndex, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                                     iFields = Nothing
                                 End If
 
-                                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
+                                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                                     iRepeat = Nothing
                                 End If
 
-                                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
+                                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                                     iSize = Nothing
                                 End If
 
@@ -272,8 +272,8 @@ Public Class CAudio
 
             ' The total is the sum of all entries.
             _CalculateLength = 0
-            For ieCommas = 0 To lTmp_Length.Count - 1
-                _CalculateLength += lTmp_Length(ieCommas)
+            For ieIndex = 0 To lTmp_Length.Count - 1
+                _CalculateLength += lTmp_Length(ieIndex)
             Next
         Else
             lTmp_Category = Enum_Type.Xml_Playlist
@@ -282,8 +282,8 @@ Public Class CAudio
                 m_FileType = lTmp_Category
             End If
 
-            For ieCommas = 0 To arHeader.Length - 1
-                If arHeader(ieCommas).ToLower.StartsWith((&H38F9E87%)) = False Then
+            For ieIndex = 0 To arHeader.Length - 1
+                If arHeader(ieIndex).ToLower.StartsWith((&H38F9E87%)) = False Then
                     Continue For
                 End If
 
@@ -291,17 +291,17 @@ Public Class CAudio
                 ' same defaults and clamping as composition files.
                 iRepeat = 0
                 iSize = 0
-                sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
+                sFileToCheck = _GetSongToBeChecked(oCfg, ieIndex)
                 iLength = _CalculateLength_Internal(sFileToCheck)
-                If Integer.TryParse(oCfg._Read(ieCommas, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
+                If Integer.TryParse(oCfg._Read(ieIndex, CStr(&HE9F3B8AC), CStr(&H98B76524)), iFields) = False Then
                     iFields = Nothing
                 End If
 
-                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
+                If (iFields And 2) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&HB1C9394D), CStr(&H98B76524)), iRepeat) = False Then
                     iRepeat = Nothing
                 End If
 
-                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieCommas, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
+                If (iFields And 1) = 0 AndAlso Integer.TryParse(oCfg._Read(ieIndex, CStr(&H21CED21E), CStr(&H98B76524)), iSize) = False Then
                     iSize = Nothing
                 End If
 
@@ -328,9 +328,9 @@ Public Class CAudio
     ''' <summary>
     ''' The second field overrides the first when it is non-empty.
     ''' </summary>
-    Private Function _GetSongToBeChecked(ByVal oCfg As CConfig, ByVal ieCommas As Integer) As String
-        Dim sSong As String = oCfg._Read(ieCommas, CStr(&H15728DCB))
-        Dim sSong2 As String = oCfg._Read(ieCommas, CStr(&HC7B96DA5), String.Empty)
+    Private Function _GetSongToBeChecked(ByVal oCfg As CConfig, ByVal ieIndex As Integer) As String
+        Dim sSong As String = oCfg._Read(ieIndex, CStr(&H15728DCB))
+        Dim sSong2 As String = oCfg._Read(ieIndex, CStr(&HC7B96DA5), String.Empty)
 
         If String.IsNullOrEmpty(sSong2) Then
             Return sSong
@@ -373,7 +373,7 @@ Public Class CAudio
     ''' items yield names. A playlist takes every item regardless of Mode.
     ''' </summary>
     Private Function _GetFileList_Choose(ByVal Filename As String, ByVal Mode As String) As String()
-        Dim ieCommas As Integer
+        Dim ieIndex As Integer
         Dim oCfg As New CConfig
 
         Dim arHeader(-1) As String
@@ -389,13 +389,13 @@ Public Class CAudio
         If sHeader = &H2FCA5560 _
         OrElse sHeader = &H24165233 _
         OrElse sHeader = &HF8F386E6 Then
-            For ieCommas = 0 To arHeader.Length - 1
-                If arHeader(ieCommas).ToLower.StartsWith((&H38F9E87%)) = False Then
+            For ieIndex = 0 To arHeader.Length - 1
+                If arHeader(ieIndex).ToLower.StartsWith((&H38F9E87%)) = False Then
                     Continue For
                 End If
 
                 Dim bCheck As Boolean = False
-                sExtension = oCfg._Read(ieCommas, CStr(&H124B5E3E)).ToUpper
+                sExtension = oCfg._Read(ieIndex, CStr(&H124B5E3E)).ToUpper
                 If String.Compare(sExtension, Mode, StringComparison.OrdinalIgnoreCase) = 0 Then
                     bCheck = True
                 Else
@@ -408,20 +408,20 @@ Public Class CAudio
                 End If
 
                 If bCheck = True Then
-                    sType = oCfg._Read(ieCommas, CStr(&H128E0359)).ToLower
+                    sType = oCfg._Read(ieIndex, CStr(&H128E0359)).ToLower
                     Select Case sType
                         Case &H1C4578F9
-                            sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
+                            sFileToCheck = _GetSongToBeChecked(oCfg, ieIndex)
                             lstFiles.AddRange(_GetFileList(sFileToCheck, Mode))
                     End Select
                 End If
             Next
         Else
-            For ieCommas = 0 To arHeader.Length - 1
-                If arHeader(ieCommas).ToLower.StartsWith((&H38F9E87%)) = False Then
+            For ieIndex = 0 To arHeader.Length - 1
+                If arHeader(ieIndex).ToLower.StartsWith((&H38F9E87%)) = False Then
                     Continue For
                 End If
-                sFileToCheck = _GetSongToBeChecked(oCfg, ieCommas)
+                sFileToCheck = _GetSongToBeChecked(oCfg, ieIndex)
                 lstFiles.AddRange(_GetFileList(sFileToCheck, Mode))
             Next
         End If
@@ -967,7 +967,7 @@ Public Class CAudio
         Private Function _Open_Header(ByVal Filename As String) As Boolean
             Dim sStart As Integer
             Dim lFramePosition As Long
-            Dim ieCommas
+            Dim ieIndex
 
             Dim arSyncFrameCompare(2) As Byte
 
@@ -1024,23 +1024,23 @@ Public Class CAudio
                         'ID3v2 Header
                         If lstData.Count > 17 _
                         AndAlso lstData(0) = 73 _
-                        AndAlso lstData(1 * 1) = 68 _
+                        AndAlso lstData(1) = 68 _
                         AndAlso lstData(2) = 51 Then
-                            Dim iVersion As Byte = lstData(3 * 1)
-                            Dim iSubVersion As Byte = lstData(4 * 1)
-                            Dim iFields As Integer = lstData(5 * 1)
+                            Dim iVersion As Byte = lstData(3)
+                            Dim iSubVersion As Byte = lstData(4)
+                            Dim iFields As Integer = lstData(5)
 
                             Try
-                                Dim iLitEndFul As Integer = 7
+                                Dim iBitsPerByte As Integer = 7
                                 Dim iFilter As Integer = &H7FI ' = 0111 1111(b)
 
                                 iTagsize = 0
 
                                 'Further comments: Processing direction is correct. Tagsize is a 4 * 7 bit value (bit#7 of each byte is always 0!), MSB comes first:
-                                For ieCommas = 6 To 9
+                                For ieIndex = 6 To 9
                                     ' Example: size bytes 00 00 02 01 give (2 << 7) Or 1 = 257.
-                                    iTagsize <<= iLitEndFul
-                                    iTagsize = iTagsize Or (lstData(ieCommas) And iFilter)
+                                    iTagsize <<= iBitsPerByte
+                                    iTagsize = iTagsize Or (lstData(ieIndex) And iFilter)
                                 Next
 
                                 If iFields And 10 Then
