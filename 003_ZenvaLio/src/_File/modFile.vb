@@ -1013,16 +1013,16 @@ Public Module modFile
         sSource = sFile
         bEnable = True
         If bEnable Then
-            Dim sUC2 As String
+            Dim sPlaceholder As String
             Dim Index As Integer
             Dim lEnd As Integer
             Dim lCount As Integer
             Dim lStart As Integer
             Dim lWhere As Integer
-            Dim xPara As Integer
+            Dim iOffset As Integer
             Dim lCharNum As Integer
-            Dim sUC3 As String
-            sUC2 = ""
+            Dim sKeyword As String
+            sPlaceholder = ""
 
             ' Each form is "<key>", "<key+n>" or "<key-n>". The closing ">" or the sign ends the
             ' match, so "<M>" never matches inside "<MM>". iDTKeyIndex stores positions in this
@@ -1049,18 +1049,18 @@ Public Module modFile
                 For lStart = 0 To 2
                     For Index = 0 To sDTKeyword.Length - 1
                         If lStart = 0 Then
-                            sUC2 = "<" & sDTKeyword(Index) & "+"
+                            sPlaceholder = "<" & sDTKeyword(Index) & "+"
                         ElseIf lStart = 1 Then
-                            sUC2 = "<" & sDTKeyword(Index) & "-"
+                            sPlaceholder = "<" & sDTKeyword(Index) & "-"
                         ElseIf lStart = 2 Then
-                            sUC2 = "<" & sDTKeyword(Index) & ">"
+                            sPlaceholder = "<" & sDTKeyword(Index) & ">"
                         End If
 
-                        xPara = 0
+                        iOffset = 0
                         ' IndexOf finds only the first match of each prefix in a pass. A second
                         ' placeholder with the same key and sign but a different number, such as
                         ' "<dd+2>" after "<dd+1>", is neither recorded nor replaced.
-                        lWhere = sSource.IndexOf(sUC2)
+                        lWhere = sSource.IndexOf(sPlaceholder)
                         If Not lWhere < 0 Then
                             If lStart <= 1 Then
                                 ' If no ">" follows the prefix, lEnd is -1, Substring throws, and
@@ -1072,36 +1072,36 @@ Public Module modFile
                                 ' "+3" and Val gives 3. "<dd-1>" gives "-1" and Val gives -1.
                                 ' Non-numeric text after the sign gives 0, which means no shift.
                                 lCharNum = lWhere + 1 + sDTKeyword(Index).Length
-                                xPara = CInt(Val(sSource.Substring(lCharNum, lEnd - lCharNum)))
-                                sUC2 = sSource.Substring(lWhere, lEnd - lWhere + 1)
+                                iOffset = CInt(Val(sSource.Substring(lCharNum, lEnd - lCharNum)))
+                                sPlaceholder = sSource.Substring(lWhere, lEnd - lWhere + 1)
                             End If
 
                             ' The two arrays hold 18 entries, one per keyword. A 19th match across
                             ' the three passes throws and ends the scan, keeping the matches found
                             ' so far.
                             lCount = lCount + 1
-                            sSrceDTKeywordList(lCount) = sUC2
+                            sSrceDTKeywordList(lCount) = sPlaceholder
                             iDTKeyIndex(lCount) = Index
                             ' Offsets apply in pass order, with all "+" offsets before any "-"
                             ' offset. AddMonths clamps to the last day of the target month, so
                             ' combining a month offset with a day offset gives a result that
                             ' depends on this order.
-                            If xPara <> 0 Then
+                            If iOffset <> 0 Then
                                 ' "dw" and "DW" have no case here. "<dw+1>" is matched and
                                 ' replaced, but it does not move the date.
                                 Select Case sDTKeyword(Index)
                                     Case "yyyy", "yy"
-                                        dDateTime = dDateTime.AddYears(xPara)
+                                        dDateTime = dDateTime.AddYears(iOffset)
                                     Case "M", "MM", "MMM", "MMMM"
-                                        dDateTime = dDateTime.AddMonths(xPara)
+                                        dDateTime = dDateTime.AddMonths(iOffset)
                                     Case "dddd", "ddd", "dd", "d"
-                                        dDateTime = dDateTime.AddDays(xPara)
+                                        dDateTime = dDateTime.AddDays(iOffset)
                                     Case "HH", "H"
-                                        dDateTime = dDateTime.AddHours(xPara)
+                                        dDateTime = dDateTime.AddHours(iOffset)
                                     Case "mm", "m"
-                                        dDateTime = dDateTime.AddMinutes(xPara)
+                                        dDateTime = dDateTime.AddMinutes(iOffset)
                                     Case "ss", "s"
-                                        dDateTime = dDateTime.AddSeconds(xPara)
+                                        dDateTime = dDateTime.AddSeconds(iOffset)
                                 End Select
                             End If
                         End If
@@ -1115,9 +1115,9 @@ Public Module modFile
                 ' Replacement runs only after all offsets are applied, so every placeholder shows
                 ' the same final date and time.
                 For Index = 0 To lCount
-                    sUC3 = sDTKeyword(iDTKeyIndex(Index))
+                    sKeyword = sDTKeyword(iDTKeyIndex(Index))
 
-                    Select Case sUC3
+                    Select Case sKeyword
                         ' Single-letter keys are built from the numeric parts because, on their
                         ' own, "M", "d", "m" and "s" are standard DateTime formats rather than
                         ' custom fields, and "H" alone is not a valid format at all. "#0" gives no
