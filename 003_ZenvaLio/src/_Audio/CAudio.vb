@@ -833,7 +833,7 @@ Public Class CAudio
         Private m_header_filename As String
         Private m_header_isValid As Boolean
 
-        Private m_Enum_Headerstate As Enum_HeaderVistaState
+        Private m_Enum_Headerstate As Enum_HeaderState
 
         Private m_VbrHeader As Enum_VbrHeader
 
@@ -846,7 +846,7 @@ Public Class CAudio
             Vbri
         End Enum
 
-        Private Enum Enum_HeaderVistaState
+        Private Enum Enum_HeaderState
             None
             Valid
             Invalid
@@ -916,7 +916,7 @@ Public Class CAudio
         ''' </summary>
         Private Sub _LoadFrameHeader()
             m_VbrHeader = Enum_VbrHeader.None
-            m_Enum_Headerstate = Enum_HeaderVistaState.None
+            m_Enum_Headerstate = Enum_HeaderState.None
             m_Xing = Nothing
             m_Vbri = Nothing
 
@@ -1313,10 +1313,10 @@ Public Class CAudio
             ' The tag is read from disk once per loaded file, and _LoadFrameHeader resets this
             ' state. A failed open or read leaves the state Invalid, so later calls return an
             ' empty structure without retrying.
-            If m_Enum_Headerstate = Enum_HeaderVistaState.None Then
+            If m_Enum_Headerstate = Enum_HeaderState.None Then
                 Dim fsStream As IO.FileStream = Nothing
 
-                m_Enum_Headerstate = Enum_HeaderVistaState.Invalid
+                m_Enum_Headerstate = Enum_HeaderState.Invalid
                 fsStream = _GetFilestream(CStr(Filename))
                 If fsStream IsNot Nothing Then
                     Try
@@ -1324,7 +1324,7 @@ Public Class CAudio
                         ' which throws and leaves the state Invalid.
                         fsStream.Position = fsStream.Length - 128
                         fsStream.Read(arTag, 0, 128)
-                        m_Enum_Headerstate = Enum_HeaderVistaState.Valid
+                        m_Enum_Headerstate = Enum_HeaderState.Valid
                     Catch ex As Exception
 
                     Finally
@@ -1335,7 +1335,7 @@ Public Class CAudio
                 End If
             End If
 
-            If m_Enum_Headerstate = Enum_HeaderVistaState.Valid Then
+            If m_Enum_Headerstate = Enum_HeaderState.Valid Then
                 Try
                     ' Fixed fields: title at 3, artist at 33, album at 63, comment at 97, 30 bytes
                     ' each; year at 93, 4 bytes; genre byte at 127. Zero bytes are replaced before
